@@ -2070,7 +2070,7 @@ Public Class KeyinCommands
                         Else
                             htmlFile.WriteLine("<td><font color=""#008000"">100% </font>" & criticalStatus & " (" & item.Value.numErrors.ToString & " errors out of " & item.Value.numEntities.ToString & " elements checked)")
                         End If
-                    ElseIf item.Value.lastSavedBy.ToLower.Contains("corrupted") = True Then
+                    ElseIf item.Value.lastSavedBy.ToLower.Contains("corrupt") = True Then
                         htmlFile.WriteLine("<td><font color=""#FF0000"">0% </font> (Unable to open file)")
                     ElseIf item.Value.inValidFilename = True Then
                         htmlFile.WriteLine("<td><font color=""#FF0000"">0% </font> (Invalid Filename)")
@@ -2183,7 +2183,11 @@ Public Class KeyinCommands
                 htmlFile.Close()
                 Dim htmlFileInfo As New FileInfo(strHTMLFilename)
                 If htmlFileInfo.Exists Then
-                    System.Diagnostics.Process.Start(strHTMLFilename)
+                    Try
+                        System.Diagnostics.Process.Start(strHTMLFilename)
+                    Catch ex As Exception
+
+                    End Try
                 End If
             End If
 

@@ -49,13 +49,44 @@ Public Class ruleExceptions
 End Class
 
 
+Public Class BRIRINIX_LevelRulesFileData
+    Public LevelRuleData As New List(Of BRIRINIX_LevelRuleData)
+End Class
+
+Public Class BRIRINIX_LevelRuleData
+    Public LevelName As String
+    Public RuleFileName As String
+    Public CriticalLevel As String
+    Public isLegacy As Boolean
+    Public RuleDataList As New List(Of BRIRINIX_RuleData)
+End Class
+
+Public Class BRIRINIX_RuleData
+    Public RuleFile As String
+    Public FileFormat As String
+    Public Description As String
+    Public IsCritical As Boolean
+End Class
+
+Public Class clsLayer
+    Public layerName As String
+    Public critical As String
+    Public color As String
+    Public linestyle As String
+    Public linetype As String
+    Public weight As String
+    Public platform As String
+    Public isLegacy As Boolean
+End Class
+
+
 Public Class Utilities
 
     Public Shared Function StripFilename(filename As String) As String
         Try
             Dim filePartsFinfo As New System.IO.FileInfo(filename)
             Dim filePartsFilename As String = filePartsFinfo.FullName.Replace(filePartsFinfo.Extension, "")
-            Dim parts() As String = filePartsFilename.Split("\"c)
+            Dim parts() As String = filePartsFilename.Split("\"c, "/"c)
             filename = parts(parts.Length - 1)
             ' Only a leading "b" or "B" followed by digits is generalized, ignoring case, so
             ' "b12plan03" becomes "B#plan03".
@@ -83,7 +114,7 @@ Public Class Utilities
             If filePartsFinfo.Extension IsNot Nothing AndAlso filePartsFinfo.Extension <> "" Then
                 filePartsFilename = filePartsFinfo.FullName.Replace(filePartsFinfo.Extension, "")
             End If
-            Dim parts() As String = filePartsFilename.Split("\"c)
+            Dim parts() As String = filePartsFilename.Split("\"c, "/"c)
             filename = parts(parts.Length - 1)
             ' Unlike StripFilename, the sheet prefix is removed outright, so "B12plan03" becomes
             ' "plan03" here.

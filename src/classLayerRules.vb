@@ -529,7 +529,7 @@ Public Class classLayerRules
 
     Private Function LoadRuleFiles(ByVal worksheet As Worksheet, ByVal sharedStrings As SharedStringTable, ByVal levelRulesFileData As BRIRINIX_LevelRulesFileData) As BRIRINIX_LevelRulesFileData
 
-        Dim rows As IEnumerable(Of Row) = worksheet.Descendants(Of Row)().Where(Function(row) row.RowIndex > 1).[Select](Function(row) row)
+        Dim rows As IEnumerable(Of Row) = worksheet.Descendants(Of Row)().Where(Function(row) row.RowIndex.Value > 1).[Select](Function(row) row)
 
         For Each qRow As Row In rows
             Dim values(8) As String
@@ -608,7 +608,7 @@ Public Class classLayerRules
 
         Dim odoLevelRulesFileData As BRIRINIX_LevelRulesFileData = New BRIRINIX_LevelRulesFileData()
 
-        Dim rows As IEnumerable(Of Row) = worksheet.Descendants(Of Row)().Where(Function(row) row.RowIndex > 1).[Select](Function(row) row)
+        Dim rows As IEnumerable(Of Row) = worksheet.Descendants(Of Row)().Where(Function(row) row.RowIndex.Value > 1).[Select](Function(row) row)
 
         'Read Cadrl-Standard first and Fille rule table
         ruleTable = New Dictionary(Of String, List(Of clsLayer))(StringComparer.CurrentCultureIgnoreCase)

@@ -38,7 +38,7 @@ Public Class uStnQCInspector
     End Function
 
     Public Shared Function GetComApp() As Bentley.Interop.MicroStationDGN.Application
-        Return Utilities.ComApp
+        Return InteropServices.Utilities.ComApp
     End Function
 
     Protected Overrides Sub OnUnloading(ByVal eventArgs As Bentley.MicroStation.AddIn.UnloadingEventArgs)
@@ -167,7 +167,7 @@ Public Class uStnQCInspector
     Public Sub New(ByVal mdlDesc As IntPtr)
         MyBase.New(mdlDesc)
         s_App = Me
-        m_App = Utilities.ComApp
+        m_App = InteropServices.Utilities.ComApp
         ' fileCloseFlag starts as True.
         fileCloseFlag = True
 
