@@ -14,12 +14,17 @@ Public Class JobTests
     End Function
 
     ''' <summary>Loads the add-in before a test method that names its types is compiled.</summary>
+    ''' <summary>Answers the dialogs that a test does not expect, so that it fails rather than waits.</summary>
+    Private ReadOnly _unexpected As Dialogs
+
     Public Sub New()
         Start()
+        _unexpected = New Dialogs
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         CloseForms()
+        _unexpected.Dispose()
     End Sub
 
     <Fact>

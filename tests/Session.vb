@@ -84,12 +84,14 @@ Public Module Session
 End Module
 
 ''' <summary>
-''' While alive, answers each message box (recording its text, clicking the button named by
-''' answers in turn, else the first), records the message of each closing box, and hands every
-''' other modal form to answerForm on its own thread.
+''' While alive, and the newest alive, answers each message box (recording its text, clicking the
+''' button named by answers in turn, else the first), records the message of each closing box, and
+''' hands every other modal form to answerForm on its own thread.
 ''' </summary>
 Public Class Dialogs
     Implements IDisposable
+    Private Shared _newest As Dialogs
+    Private ReadOnly _older As Dialogs = _newest
     Public ReadOnly Seen As New List(Of String)
     Private ReadOnly _answers As Queue(Of String)
     Private ReadOnly _answerForm As Action(Of Form)
@@ -100,6 +102,7 @@ Public Class Dialogs
     Public Sub New(Optional answerForm As Action(Of Form) = Nothing, Optional answers As String() = Nothing)
         _answerForm = answerForm
         _answers = New Queue(Of String)(If(answers, {}))
+        _newest = Me
         _thread = New Thread(AddressOf Watch) With {.IsBackground = True}
         _thread.Start()
     End Sub
@@ -115,6 +118,7 @@ Public Class Dialogs
     Private Sub Watch()
         Do Until _stop
             Thread.Sleep(40)
+            If _newest IsNot Me Then Continue Do
             Dim forms As Form()
             Try
                 forms = System.Windows.Forms.Application.OpenForms.Cast(Of Form)().ToArray()
@@ -153,5 +157,6 @@ Public Class Dialogs
     Public Sub Dispose() Implements IDisposable.Dispose
         _stop = True
         _thread.Join()
+        _newest = _older
     End Sub
 End Class
