@@ -478,9 +478,9 @@ Public Class classLayerRules
         Dim currentFile As String = "Filelist.xlsx"
         Dim currentFileLocation As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)
         ' CodeBase is a URI, so GetDirectoryName yields something like "file:\C:\App", and
-        ' removing the prefix leaves "C:\App". A network location has no drive colon, so the
-        ' leading "\\" of the UNC path is put back.
-        currentFileLocation = currentFileLocation.Replace("file:\", "")
+        ' removing the prefix leaves "C:\App" (under Mono "file:/app" leaves "/app"). A network
+        ' location has no drive colon, so the leading "\\" of the UNC path is put back.
+        currentFileLocation = currentFileLocation.Replace("file:\", "").Replace("file:", "")
         currentFile = currentFileLocation & "\" & currentFile
         If Not (currentFile.Contains(":\")) Then
             currentFile = "\\" & currentFile

@@ -181,9 +181,12 @@ Public Class JobTests
 
     <Fact>
     Public Sub ClassLayerRules_LoadsTheWorkbook()
+        Dim fileList As String = Workbook.Write(Root & "/apps/uStnQCInspector/Filelist.xlsx", True)
         Dim rules As New classLayerRules(Workbook.Write(Start() & "/standards.xlsx"), "2024")
+        File.Delete(fileList)
         Assert.Equal("True", rules.Status)
         Dim valid As Boolean
+        Assert.Equal("PLAN", rules.getRuleForFile("prof01.dgn", False, valid))
         Assert.Equal("PLAN", rules.getRuleForFile("B12plan03.dgn", False, valid))
         Assert.True(valid)
         Assert.True(rules.isFilenameValid("B12plan03.dgn"))

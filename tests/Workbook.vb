@@ -20,7 +20,10 @@ Public Module Workbook
         New String() {"", "", "Cross sections", "mm*", "", "", "CROSS", "", ""},
         New String() {"", "", "Cross sections", "rw*", "", "", "CROSS", "", ""}}
 
-    Public Function Write(fileName As String) As String
+    ' A file list adds a pattern to the rules.
+    Private ReadOnly FileList As String()() = {FileNames(0), New String() {"", "", "Profiles", "prof*", "", "", "PLAN", "", ""}}
+
+    Public Function Write(fileName As String, Optional asFileList As Boolean = False) As String
         Using document = SpreadsheetDocument.Create(fileName, SpreadsheetDocumentType.Workbook)
             document.AddCoreFilePropertiesPart()
             document.PackageProperties.Description = "test standards"
@@ -28,7 +31,7 @@ Public Module Workbook
             book.Workbook = New DocumentFormat.OpenXml.Spreadsheet.Workbook(New Sheets())
             book.AddNewPart(Of SharedStringTablePart)().SharedStringTable = New SharedStringTable()
             AddSheet(book, 1, "Rule_Level", Levels)
-            AddSheet(book, 2, "Rule_Filename", FileNames)
+            AddSheet(book, 2, "Rule_Filename", If(asFileList, FileList, FileNames))
         End Using
         Return fileName
     End Function
