@@ -2,30 +2,7 @@ Imports System.Collections.Generic
 
 ''' <summary>One test for each job of the plan, run through the host stand-in as MicroStation runs the add-in.</summary>
 Public Class JobTests
-    Implements IDisposable
-
-    ''' <summary>A plan sheet in its discipline folder: four elements, one on a level the plan rule lacks and one breaking RoadEdge's by-level colour.</summary>
-    Friend Shared Function PlanSheet(folder As String, Optional name As String = "B12plan03.dgn") As String
-        Return Dgn(folder & "/roadway/" & name, Model("Default",
-            <element type="Line" level="RoadEdge"/>,
-            <element type="Line" level="RoadEdge" color="3"/>,
-            <element type="Line" level="Junk" color="3" weight="1" style="0"/>,
-            <element type="Arc" level="RoadCenter" color="2"/>))
-    End Function
-
-    ''' <summary>Loads the add-in before a test method that names its types is compiled.</summary>
-    ''' <summary>Answers the dialogs that a test does not expect, so that it fails rather than waits.</summary>
-    Private ReadOnly _unexpected As Dialogs
-
-    Public Sub New()
-        Start()
-        _unexpected = New Dialogs
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        CloseForms()
-        _unexpected.Dispose()
-    End Sub
+    Inherits HostTest
 
     <Fact>
     Public Sub Load_FindsTheStandardsAndReadsTheIni()

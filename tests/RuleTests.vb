@@ -2,25 +2,10 @@ Imports System.Collections.Generic
 
 ''' <summary>The rules, branches and error paths that the jobs rest on.</summary>
 Public Class RuleTests
-    Implements IDisposable
+    Inherits HostTest
 
     Private ReadOnly good As XElement = <element type="Line" level="RoadCenter"/>
     Private ReadOnly bad As XElement = <element type="Line" level="Junk"/>
-
-    ''' <summary>Loads the add-in before a test method that names its types is compiled, with a file active.</summary>
-    ''' <summary>Answers the dialogs that a test does not expect, so that it fails rather than waits.</summary>
-    Private ReadOnly _unexpected As Dialogs
-
-    Public Sub New()
-        Dim folder As String = Start()
-        App.OpenDesignFile(JobTests.PlanSheet(folder))
-        _unexpected = New Dialogs
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        CloseForms()
-        _unexpected.Dispose()
-    End Sub
 
     <Fact>
     Public Sub Compliance_IsNeverFullWithAnError()
@@ -94,7 +79,7 @@ Public Class RuleTests
         Dim folder As String = Start()
         Directory.CreateDirectory(folder & "/roadway/eng_data")
         File.WriteAllLines(folder & "/roadway/eng_data/plan_exception.csv", rows)
-        Return Scan(JobTests.PlanSheet(folder)).numErrors
+        Return Scan(PlanSheet(folder)).numErrors
     End Function
 
     <Fact>

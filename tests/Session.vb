@@ -51,6 +51,15 @@ Public Module Session
         Return fileName
     End Function
 
+    ''' <summary>A plan sheet in its discipline folder: four elements, one on a level the plan rule lacks and one breaking RoadEdge's by-level colour.</summary>
+    Public Function PlanSheet(folder As String, Optional name As String = "B12plan03.dgn") As String
+        Return Dgn(folder & "/roadway/" & name, Model("Default",
+            <element type="Line" level="RoadEdge"/>,
+            <element type="Line" level="RoadEdge" color="3"/>,
+            <element type="Line" level="Junk" color="3" weight="1" style="0"/>,
+            <element type="Arc" level="RoadCenter" color="2"/>))
+    End Function
+
     ''' <summary>A model named name holding the given elements.</summary>
     Public Function Model(name As String, ParamArray elements As XElement()) As XElement
         Return <model name=<%= name %>><%= elements %></model>
@@ -82,6 +91,27 @@ Public Module Session
         System.Windows.Forms.Application.DoEvents()
     End Sub
 End Module
+
+''' <summary>
+''' A test class run through the host: the add-in is loaded before a test method that names its
+''' types is compiled, a design file is active, and the dialogs a test does not expect are answered,
+''' so that it fails rather than waits.
+''' </summary>
+Public MustInherit Class HostTest
+    Implements IDisposable
+    Private ReadOnly _unexpected As Dialogs
+
+    Protected Sub New()
+        Dim folder As String = Start()
+        App.OpenDesignFile(PlanSheet(folder))
+        _unexpected = New Dialogs
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        CloseForms()
+        _unexpected.Dispose()
+    End Sub
+End Class
 
 ''' <summary>
 ''' While alive, and the newest alive, answers each message box (recording its text, clicking the
