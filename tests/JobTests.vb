@@ -131,7 +131,6 @@ Public Class JobTests
 
     <Fact>
     Public Sub QCVersionAndFileVersion_ShowTheirBoxes()
-        App.OpenDesignFile(PlanSheet(Start()))
         Using dialogs As New Dialogs
             Keyin("QCINSPECTOR QCVERSION")
             Keyin("QCINSPECTOR FILEVERSION")
@@ -197,7 +196,6 @@ Public Class JobTests
 
     <Fact>
     Public Sub CommandSource_ShowsTheCurrentKeyin()
-        App.OpenDesignFile(PlanSheet(Start()))
         Using dialogs As New Dialogs
             Keyin("QCINSPECTOR QCVERSION")
             QC.GetApp().commandSource()

@@ -37,9 +37,14 @@ Namespace FDOT.CADD.Standards
             Return Path.GetDirectoryName(GetType(Utilities).Assembly.Location.Replace("\", "/"))
         End Function
 
-        ''' <summary>A data file of the install root: two folders up from apps\uStnQCInspector.</summary>
+        Private Shared ReadOnly Loaded As New Dictionary(Of String, XElement)
+
+        ''' <summary>A data file of the install root (two folders up from apps\uStnQCInspector), read once.</summary>
         Friend Shared Function Data(name As String) As XElement
-            Return XDocument.Load(Path.Combine(GetExecutionPath(), "..", "..", "standardsData", name)).Root
+            If Not Loaded.ContainsKey(name) Then
+                Loaded(name) = XDocument.Load(Path.Combine(GetExecutionPath(), "..", "..", "standardsData", name)).Root
+            End If
+            Return Loaded(name)
         End Function
     End Class
 
