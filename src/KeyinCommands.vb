@@ -183,8 +183,8 @@ Public Class KeyinCommands
             Dim OrginalFilename As String = uStnQCInspector.m_App.ActiveDesignFile.FullName
             Dim activeModelname As String = m_App.ActiveModelReference.Name
             Dim detailedReport As Boolean = False
-            ' Stays set for the whole batch, and is cleared only on the path that reopens the
-            ' original file.
+            ' Stays set for the whole batch, and is cleared when the original file is reopened or
+            ' the dialog is cancelled.
             suppressFileCloseCheck = True
             Dim firstTimeOpenDialog As Boolean = False
             ' The dialog reopens when the report name is cancelled or no files are chosen. The
@@ -238,6 +238,7 @@ Public Class KeyinCommands
                     batchForm.Dispose()
                     firstTimeOpenDialog = True
                     cancelSelected = True
+                    suppressFileCloseCheck = False
                 End If
             End While
             If cancelSelected = False Then
@@ -807,12 +808,15 @@ Public Class KeyinCommands
 
         Dim failedToOpenFile As Boolean = False
         Dim designFile As MicroStationDGN.DesignFile = Nothing
+        Dim openedForProgram As Boolean = False
 
-        ' A different file is opened for program only in non-interactive runs. Interactive runs,
-        ' and the active file itself, are scanned through the active design file.
+        ' A different file is opened for program only in non-interactive runs, and closed again
+        ' once its result is made. Interactive runs, and the active file itself, are scanned
+        ' through the active design file.
         If filename.ToLower <> (m_App.ActiveDesignFile.FullName).ToLower And interactive = False Then
             Try
                 designFile = m_App.OpenDesignFileForProgram(filename, True)
+                openedForProgram = True
                 m_App.CommandState.UpdateElementDependencyState()
             Catch ex As Exception
                 failedToOpenFile = True
@@ -887,6 +891,7 @@ Public Class KeyinCommands
                 MessageBox.Show(exB.Message)
                 Debug.Print("Error in uStnQCInspector.ScanFile routine")
             End Try
+            If openedForProgram Then designFile.Close()
 
             Dim fileStats As New clsFileError
 
@@ -933,6 +938,7 @@ Public Class KeyinCommands
 
             Return fileStats
         ElseIf invalidRule = False AndAlso detailedReport = False Then
+            If openedForProgram Then designFile.Close()
             Dim fileStats As New clsFileError
             fileStats.inValidFilename = True
             fileStats.percent = 0
@@ -945,6 +951,7 @@ Public Class KeyinCommands
             fileStats.isFileInCorrectFolderDetail = inCorrectFolder
             Return fileStats
         ElseIf invalidRule = True And detailedReport = False Then
+            If openedForProgram Then designFile.Close()
             Dim fileStats As New clsFileError
             fileStats.inValidFilename = False
             fileStats.percent = 0
@@ -1354,8 +1361,8 @@ Public Class KeyinCommands
                                     ByVal levelList As List(Of FDOT.CADD.Standards.Domain.MsLevelData), _
                                     ByVal detailReport As Boolean, _
                                     ByVal exceptionList As List(Of ruleExceptions), _
-                                    ByVal exceptionEntry1 As ruleExceptions, _
-                                    ByVal entityHasOverride As Boolean, _
+                                    ByRef exceptionEntry1 As ruleExceptions, _
+                                    ByRef entityHasOverride As Boolean, _
                                     ByVal isCellSubElement As Boolean, _
                                     ByVal rule As String _
                                     )
@@ -1446,8 +1453,9 @@ Public Class KeyinCommands
 
     ''' <summary>
     ''' A level is critical when its number is already cached or when isLayerCritical finds it. The
-    ''' three by-level flags are read from the standards entry found by number. Non-critical levels
-    ''' leave all flags False, and QCElement then checks nothing.
+    ''' three by-level flags are read from the standards entry found by number, or else by name, as
+    ''' isLayerCritical matches either. Non-critical levels leave all flags False, and QCElement
+    ''' then checks nothing.
     ''' </summary>
     Private Shared Sub GetCriticalLevelSettings(ByVal levelName As String, ByVal levelNumber As Integer, ByVal criticalLayers As Dictionary(Of String, Integer), ByVal criticalLayerNumbers As List(Of Integer), ByVal levelList As List(Of FDOT.CADD.Standards.Domain.MsLevelData), ByRef byLevelColor As Boolean, ByRef byLevelWeight As Boolean, ByRef byLevelStyle As Boolean)
         If criticalLayerNumbers.Contains(levelNumber) _
@@ -1459,6 +1467,7 @@ Public Class KeyinCommands
                 criticalLayerNumbers.Add(levelNumber)
             End If
             Dim ld As FDOT.CADD.Standards.Domain.MsLevelData = getLevelDataByLevelNumber(levelNumber, levelList)
+            If ld Is Nothing Then ld = getLevelData(levelName, levelList)
             byLevelColor = ld.IsByLevelColor
             byLevelWeight = ld.IsByLevelWeight
             byLevelStyle = ld.IsByLevelLineStyle
@@ -2307,6 +2316,7 @@ Public Class KeyinCommands
                 Dim reader As New System.IO.StreamReader(versionTextPath)
                 Dim tempstr As String = reader.ReadLine
                 tempstr += " " & reader.ReadLine
+                reader.Close()
                 msg = tempstr
             Catch ex As Exception
 

@@ -85,7 +85,9 @@ Public Class Utilities
     Public Shared Function StripFilename(filename As String) As String
         Try
             Dim filePartsFinfo As New System.IO.FileInfo(filename)
-            Dim filePartsFilename As String = filePartsFinfo.FullName.Replace(filePartsFinfo.Extension, "")
+            Dim filePartsFilename As String = filePartsFinfo.FullName
+            ' A name without an extension is split as given.
+            If filePartsFinfo.Extension <> "" Then filePartsFilename = filePartsFinfo.FullName.Replace(filePartsFinfo.Extension, "")
             Dim parts() As String = filePartsFilename.Split("\"c, "/"c)
             filename = parts(parts.Length - 1)
             ' Only a leading "b" or "B" followed by digits is generalized, ignoring case, so

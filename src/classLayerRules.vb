@@ -546,7 +546,7 @@ Public Class classLayerRules
                     If qCell.DataType.Value = CellValues.SharedString Then
                         values(index) = sharedStrings.ChildElements(Int32.Parse(qCell.CellValue.InnerText)).InnerText
                     Else
-                        If qCell.CellValue.InnerText IsNot Nothing Then
+                        If qCell.CellValue IsNot Nothing Then
                             values(index) = qCell.CellValue.InnerText
                         End If
                     End If
@@ -712,7 +712,7 @@ Public Class classLayerRules
                 If qCell IsNot Nothing AndAlso qCell.DataType IsNot Nothing Then
                     If qCell.DataType.Value = CellValues.SharedString Then
                         values(index) = sharedStrings.ChildElements(Int32.Parse(qCell.CellValue.InnerText)).InnerText
-                    Else
+                    ElseIf qCell.CellValue IsNot Nothing Then
                         values(index) = qCell.CellValue.InnerText
                     End If
                 End If

@@ -200,9 +200,10 @@ Public Class uStnQCInspector
                     If fi.Exists Then
                         Dim myIni As IniFile = New IniFile(iniLoc)
                         EnvironmentVersion = myIni.GetString("EnvironmentSettings", "EnvironmentVersion", "FDOTSS10")
-                        ' The ini value is a string and is converted to Integer when it is
-                        ' assigned to CloseDialogTime.
-                        CloseDialogTime = myIni.GetString("EnvironmentSettings", "CloseDialogTime", "2")
+                        ' The ini value is a string. As with the workspace variable below, only
+                        ' a numeric one is converted to Integer and assigned to CloseDialogTime.
+                        Dim iniCloseTime As String = myIni.GetString("EnvironmentSettings", "CloseDialogTime", "2")
+                        If IsNumeric(iniCloseTime) Then CloseDialogTime = iniCloseTime
                     Else
                         EnvironmentVersion = "FDOTSS10"
                     End If

@@ -68,7 +68,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub QCBatch_WritesTheReports_AndReopensTheFile()
+    Public Sub QCBatch_WritesTheReports_ReleasesTheFiles_AndReopensTheFile()
         Dim folder As String = Start()
         Dim sheet As String = PlanSheet(folder)
         Dgn(folder & "/roadway/B14plan02.dgn", Model("Default", <element type="Line" level="RoadCenter"/>))
@@ -92,6 +92,14 @@ Public Class JobTests
         Assert.Matches("SHA Hashcode: [0-9A-F]{8}(-[0-9A-F]{8}){4}\n", text)
         Assert.Contains("<td>Line (RoadEdge / Default)</td>", File.ReadAllText(folder & "/roadway/batch.txt.html"))
         Assert.Equal(sheet, App.ActiveDesignFile.FullName)
+        ' No scanned file is left open.
+        File.Open(folder & "/roadway/B14plan02.dgn", FileMode.Open, FileAccess.Read, FileShare.None).Dispose()
+        Assert.False(QC.suppressFileCloseCheck)
+        Keyin("QCINSPECTOR QCSTOP")
+        ' A cancelled batch turns the close check back on too.
+        Using dialogs As New Dialogs(Sub(form) form.Controls.OfType(Of Button)().First(Function(b) b.Text = "Cancel").PerformClick())
+            Keyin("QCINSPECTOR QCBATCH")
+        End Using
         Assert.False(QC.suppressFileCloseCheck)
         Keyin("QCINSPECTOR QCSTOP")
     End Sub
@@ -186,6 +194,7 @@ Public Class JobTests
         Assert.Contains("uStnQCInspector.KeyinCommands.QCLegacy", File.ReadAllText(folder & "/keyins.xml"))
         Assert.Equal("01020304-FF", QC.GetApp().ToHexString({1, 2, 3, 4, 255}))
         Assert.Equal("B#plan*", Utilities.StripFilename(folder & "/B12plan03.dgn"))
+        Assert.Equal("B#plan*", Utilities.StripFilename(folder & "/B12plan03"))
         Assert.Equal("plan", Utilities.StripToBaseFilename(folder & "/B12plan03.dgn"))
         File.WriteAllText(folder & "/big.dgn", "12345")
         File.WriteAllText(folder & "/small.dgn", "1")

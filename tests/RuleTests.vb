@@ -27,6 +27,10 @@ Public Class RuleTests
         Assert.Equal(1, KeyinCommands.ScanFile(sheet, errors, True, False, False, New List(Of String)).numErrors)
         Dim found As clsEntityError = errors(sheet).entErrors.Values.Single()
         Assert.Equal({"3", "2", "Dashed"}, {found.invalidColor, found.invalidWeight, found.invalidLineType})
+        ' A by-level level found by its name under another number keeps its rules.
+        Dim renumbered As String = Path.GetDirectoryName(sheet) & "/B15plan1.dgn"
+        Call <design major="8" minor="11"><level name="RoadEdge" number="99"/><model name="Default"><element type="Line" level="RoadEdge" color="3"/></model></design>.Save(renumbered)
+        Assert.Equal(1, Scan(renumbered).numErrors)
     End Sub
 
     <Fact>
@@ -40,6 +44,12 @@ Public Class RuleTests
         Assert.Equal({"Design-3d|Line (RoadEdge)|RoadEdge||||02|" & sheet & "|Road"}, Rows(grid.DataGridView1))
         Assert.Equal(System.Drawing.Color.FromArgb(255, 192, 128), grid.DataGridView1.Rows(0).DefaultCellStyle.BackColor)
         Assert.True(grid.txtModelDetected.Visible)
+        ' An exception row excuses a 3D element on a level that fits the pattern but is not a standard one.
+        Dim folder As String = Start() & "/roadway"
+        Directory.CreateDirectory(folder & "/eng_data")
+        File.WriteAllText(folder & "/eng_data/plan_exception.csv", "EX3,Extra 3D level,Junk_pm,-1,-1,ByLevel" & vbLf)
+        Dim result As clsFileError = Scan(Dgn(folder & "/B16plan1.dgn", Model("Design-3d", <element type="Line" level="Junk_pm"/>)))
+        Assert.Equal({0, 1}, {result.numErrors, result.fileExceptions("EX3").numentries})
     End Sub
 
     <Fact>

@@ -46,6 +46,7 @@ Public Module Session
                  <level name="Alignment_pm" number="13"/>
                  <level name="TopoLine" number="20"/>
                  <level name="Junk" number="50"/>
+                 <level name="Junk_pm" number="51"/>
                  <%= models %>
              </design>.Save(fileName)
         Return fileName

@@ -14,7 +14,7 @@
 ' type is an MsdElementType name without "msdElementType". A missing colour, weight or style is
 ' by level (-1, -1, "ByLevel"); one that is not a number cannot be read. An element whose level is
 ' not in the table has no level. Element IDs are given in file order when the file is read.
-' Rewrite saves the file.
+' Rewrite saves the file. A file opened for program stays open (a read handle on it) until Close.
 Imports System.Collections
 Imports System.Collections.Generic
 Imports System.Linq
@@ -87,9 +87,11 @@ Namespace Bentley.Interop.MicroStationDGN
             Return file
         End Function
 
-        ''' <summary>Reads a file without making it active; throws when it cannot be read.</summary>
+        ''' <summary>Reads a file without making it active and keeps it open; throws when it cannot be read.</summary>
         Public Function OpenDesignFileForProgram(fileName As String, Optional openReadOnly As Boolean = False) As DesignFile
-            Return New DesignFile(fileName)
+            Dim file As New DesignFile(fileName)
+            file.Handle = New System.IO.FileStream(file.FullName, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite)
+            Return file
         End Function
 
         Friend Sub CloseActive()
@@ -224,7 +226,11 @@ Namespace Bentley.Interop.MicroStationDGN
             End Get
         End Property
 
+        Friend Handle As System.IO.Stream
+
         Public Sub Close()
+            Handle?.Dispose()
+            Handle = Nothing
             If Application.Current.ActiveDesignFile Is Me Then Application.Current.CloseActive()
         End Sub
 
