@@ -1637,9 +1637,11 @@ Public Class KeyinCommands
         theRuleName = FDOT.CADD.Standards.Files.GetFileMask(nameOfFile)
         Dim appname As String = FDOT.CADD.Standards.Files.GetRuleName(theRuleName)
 
-        'Activate the file
+        'Activate the file; one opened for program is closed again once its result is made
+        Dim openedForProgram As Boolean = False
         If filename.ToLower <> (m_App.ActiveDesignFile.FullName).ToLower And interactive = False Then
             designFile = m_App.OpenDesignFileForProgram(filename, True)
+            openedForProgram = True
         Else 'so use the current open file for QC
             designFile = m_App.ActiveDesignFile
         End If
@@ -1667,6 +1669,7 @@ Public Class KeyinCommands
             Catch exB As Exception
                 Debug.Print("Error in uStnQCInspector.ScanFile routine")
             End Try
+            If openedForProgram Then designFile.Close()
 
             Dim fileStats As New clsFileError
             If FDOT.CADD.Standards.Files.IsCriticalFile(theRuleName) Then
@@ -1705,6 +1708,7 @@ Public Class KeyinCommands
 
             Return fileStats
         Else
+            If openedForProgram Then designFile.Close()
             If invalidRule = False Then
                 Dim fileStats As New clsFileError
                 fileStats.inValidFilename = True

@@ -65,6 +65,15 @@ Public Class JobTests
         Assert.Equal("Critical File Status: Critical", grid.lblCritical.Text)
         Assert.Equal("Legacy Levels: 1 elements out of 2 elements checked" & vbCrLf & "Rule: plan", grid.lblStatus.Text)
         Assert.Equal({"Default|Shape|RoadOld|02|" & sheet}, Rows(grid.DataGridView1))
+        ' Another file, checked without the user, is opened for program and released again.
+        Dim other As String = PlanSheet(Path.GetDirectoryName(Path.GetDirectoryName(sheet)), "B13plan01.dgn")
+        grid.Close()
+        System.Windows.Forms.Application.DoEvents()
+        Using dialogs As New Dialogs
+            KeyinCommands.QCLegacy(other, False, False)
+            Assert.StartsWith("No elements found on legacy levels", dialogs.Text)
+        End Using
+        File.Open(other, FileMode.Open, FileAccess.Read, FileShare.None).Dispose()
     End Sub
 
     <Fact>
