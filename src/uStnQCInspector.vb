@@ -77,7 +77,6 @@ Public Class uStnQCInspector
             ' On each drawing open, validRuleFile is set again if both standards files exist at
             ' the fixed install path.
             If e.WhenCode = NewDesignFileEventArgs.When.AfterOpen Then
-                Dim rulePath As String = System.Reflection.Assembly.GetExecutingAssembly.Location
                 Dim ssXMLFile = "C:\FDOTSS10\StandardsData\CADDStandards.xml"
                 Dim ssXMLLookupFile = "C:\FDOTSS10\StandardsData\CADDStandardsLookup.xml"
                 Try
@@ -110,11 +109,10 @@ Public Class uStnQCInspector
     Public Shared Function returnQCYear(ByRef filename As String, Optional ByVal incomingFolder As Boolean = False) As String
         Dim currentFolder As System.IO.DirectoryInfo
         Dim dataFolder As System.IO.DirectoryInfo
-        Dim validParent As Boolean = True
         'dgn properties to read qc year
         If filename.LastIndexOf("\") <= 0 Then Return ""
         Dim parentFolderName As String
-        If validParent AndAlso incomingFolder Then
+        If incomingFolder Then
             parentFolderName = filename
         Else
             ' This drops the file name, so "C:\proj\dgn\a.dgn" gives "C:\proj\dgn".
@@ -125,13 +123,11 @@ Public Class uStnQCInspector
             While Not currentFolder.FullName = ""
                 If incomingFolder Then
                     dataFolder = New System.IO.DirectoryInfo(currentFolder.FullName() & "\data")
-                    validParent = False
                 Else
                     ' For a file, the data folder is a sibling of the file's folder. In the
                     ' example above that is "C:\proj\data\qcyear.txt". For an incoming folder, the
                     ' data folder is inside that folder.
                     dataFolder = New System.IO.DirectoryInfo(currentFolder.Parent.FullName() & "\data")
-                    validParent = False
                 End If
                 currentFolder = currentFolder.Parent
                 If Not currentFolder Is Nothing AndAlso dataFolder.Exists Then
@@ -171,9 +167,6 @@ Public Class uStnQCInspector
         ' fileCloseFlag starts as True.
         fileCloseFlag = True
 
-        Dim tempFolder As String = System.IO.Path.GetTempPath()
-        Dim tempFolderInfo As New System.IO.DirectoryInfo(tempFolder)
-        Dim Envpath As String = My.Application.Info.DirectoryPath
         Dim rulePath As String = System.Reflection.Assembly.GetExecutingAssembly.Location
         Dim standardsXML As String = rulePath.ToLower().Replace("apps\ustnqcinspector\ustnqcinspector.dll", String.Empty) & "standardsData\CADDStandards.xml"
         Dim lookupXML As String = rulePath.ToLower().Replace("apps\ustnqcinspector\ustnqcinspector.dll", String.Empty) & "standardsData\CADDStandardsLookup.xml"
@@ -194,8 +187,7 @@ Public Class uStnQCInspector
             Try
                 If validRuleFile Then
                     CloseDialogTime = 2
-                    Dim dirpath As String = System.Reflection.Assembly.GetExecutingAssembly.Location
-                    Dim iniLoc As String = dirpath.Replace(".dll", ".ini")
+                    Dim iniLoc As String = rulePath.Replace(".dll", ".ini")
                     Dim fi As System.IO.FileInfo = New System.IO.FileInfo(iniLoc)
                     If fi.Exists Then
                         Dim myIni As IniFile = New IniFile(iniLoc)
@@ -208,7 +200,6 @@ Public Class uStnQCInspector
                         EnvironmentVersion = "FDOTSS10"
                     End If
                     Try
-                        Dim testString As String = m_App.ActiveWorkspace.ConfigurationVariableValue("QCInspectorCloseTime", False)
                         Dim configStr As String = m_App.ActiveWorkspace.ConfigurationVariableValue("QCInspectorCloseTime", False)
                         ' The workspace variable QCInspectorCloseTime overrides the ini value, but
                         ' only when it is numeric. Otherwise the ini value or the default of 2
