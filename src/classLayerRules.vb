@@ -165,7 +165,6 @@ Public Class classLayerRules
             Dim baseFile As String = Utilities.StripToBaseFilename(fname)
             baseFile = baseFile.Replace("B#", "")
             baseFile = baseFile & "*"
-            Dim findFile As String = baseFile
             For i As Integer = _validFileList.Count - 1 To 0 Step -1
                 If baseFile.ToLower.StartsWith(_validFileList.Keys(i).Replace("*", "").ToLower) Then
                     Dim lookup As String = _validFileList.Keys(i).ToLower
@@ -174,7 +173,7 @@ Public Class classLayerRules
                     ' the rule is not checked.
                     If lookup.ToLower = "cs*" Or lookup.ToLower = "mm*" Or lookup.ToLower = "rw*" Then
                         'Additional filtering needed for diferent format but same base name
-                        If findFile.ToLower Like "cs*" Or findFile.ToLower Like "mm*" Or findFile.ToLower Like "rw*" Then
+                        If baseFile.ToLower Like "cs*" Or baseFile.ToLower Like "mm*" Or baseFile.ToLower Like "rw*" Then
                             'pass to trv to find a rule
                         Else
                             Return False
@@ -355,9 +354,6 @@ Public Class classLayerRules
             Try
                 If qLevelRuleData.LevelName.ToLower.CompareTo(layer.ToLower) = 0 Then
                     For Each qRuleData In qLevelRuleData.RuleDataList
-                        Dim rule As String = ""
-                        Dim r As Integer = 0
-
                         Try
 
                             ' The stripped name must equal the file format exactly, ignoring case;
@@ -391,18 +387,18 @@ Public Class classLayerRules
             Dim baseName As String = Regex.Replace(filename, "^b\d+", "", RegexOptions.IgnoreCase)
 
 
-            Dim isNumber As String = Regex.Replace(baseName, "\d+\z", "")
+            Dim strippedName As String = Regex.Replace(baseName, "\d+\z", "")
 
 
 
-            Return isNumber
+            Return strippedName
         Catch
             Return ""
         End Try
     End Function
 
     Private Function ExtractLevelRulesFileData(XLSX_FileSpec As String) As BRIRINIX_LevelRulesFileData
-        Dim ElvlRulesFileData As BRIRINIX_LevelRulesFileData
+        Dim levelRulesFileData As BRIRINIX_LevelRulesFileData
         Using document As SpreadsheetDocument = SpreadsheetDocument.Open(XLSX_FileSpec, False)
             Dim cfp As CoreFilePropertiesPart = document.CoreFilePropertiesPart
             ' The Description core property is kept as read and plays no part in computing
@@ -416,12 +412,12 @@ Public Class classLayerRules
             'First worksheet contains list of rule file names and descriptions.
             Dim sheetId As String = sheets.First(Function(sheet) sheet.Name = "Rule_Level").Id
             Dim worksheetPart As WorksheetPart = document.WorkbookPart.GetPartById(sheetId)
-            ElvlRulesFileData = LoadRuleLevels(worksheetPart.Worksheet, stringTable)
+            levelRulesFileData = LoadRuleLevels(worksheetPart.Worksheet, stringTable)
 
             'Second worksheet contains list of rule file names and descriptions.
             sheetId = sheets.First(Function(sheet) sheet.Name = "Rule_Filename").Id
             Dim worksheetPart2 As WorksheetPart = document.WorkbookPart.GetPartById(sheetId)
-            ElvlRulesFileData = LoadRuleFiles(worksheetPart2.Worksheet, stringTable, ElvlRulesFileData)
+            levelRulesFileData = LoadRuleFiles(worksheetPart2.Worksheet, stringTable, levelRulesFileData)
         End Using
 
         ' The hashed stream is QCYear, then each layer's colour, critical, legacy flag, name,
@@ -430,8 +426,7 @@ Public Class classLayerRules
         ' different shaHashCodeGenerated.
         Using msValidFileList As New MemoryStream
             Dim validFileListUTF8Value As New UTF8Encoding
-            Dim validFileListContent As String = ""
-            validFileListContent = QCYear
+            Dim validFileListContent As String = QCYear
             Dim validFileTextChunk() As Byte = validFileListUTF8Value.GetBytes(validFileListContent)
             msValidFileList.Write(validFileTextChunk, 0, validFileTextChunk.Length)
 
@@ -486,8 +481,8 @@ Public Class classLayerRules
             currentFile = "\\" & currentFile
         End If
 
-        Dim g As FileInfo = New FileInfo(currentFile)
-        If g.Exists Then
+        Dim fileListInfo As FileInfo = New FileInfo(currentFile)
+        If fileListInfo.Exists Then
             Using fileList As SpreadsheetDocument = SpreadsheetDocument.Open(currentFile, False)
                 Dim workbook As Workbook = fileList.WorkbookPart.Workbook
                 Dim sheets As IEnumerable(Of Sheet) = workbook.Descendants(Of Sheet)()
@@ -496,10 +491,10 @@ Public Class classLayerRules
                 'Second worksheet contains list of rule file names and descriptions.
                 Dim sheetId As String = sheets.First(Function(sheet) sheet.Name = "Rule_Filename").Id
                 Dim worksheetPart2 As WorksheetPart = fileList.WorkbookPart.GetPartById(sheetId)
-                ElvlRulesFileData = LoadRuleFiles(worksheetPart2.Worksheet, stringTable, ElvlRulesFileData)
+                levelRulesFileData = LoadRuleFiles(worksheetPart2.Worksheet, stringTable, levelRulesFileData)
             End Using
         End If
-        Return ElvlRulesFileData
+        Return levelRulesFileData
 
     End Function
 
@@ -553,8 +548,6 @@ Public Class classLayerRules
                 End If
             Next
 
-            Dim rfn As String = values(3)
-            Dim dsc As String = values(6)
             If values(3) <> "" And values(6) <> "" Then
                 ' Keys are lower-cased with "b#" and "%" removed, e.g. "B#AB%CD*" becomes "abcd*".
                 ' The first row for a key keeps its rule name, but a later duplicate can still
@@ -562,9 +555,8 @@ Public Class classLayerRules
                 Dim key = values(3).ToLower.Replace("b#", "").Replace("%", "")
                 If Not _validFileList.ContainsKey(key) Then
                     Try
-                        _validFileList.Add(key, dsc)
+                        _validFileList.Add(key, values(6))
                     Catch ex As Exception
-                        Dim i As Integer = 0
                     End Try
                 End If
 
@@ -596,7 +588,7 @@ Public Class classLayerRules
                 ' Critical entries keep the raw column 3 text upper-cased, with "b#" and "%"
                 ' intact, which is the form Critical and NamesMatch work with. Any non-empty
                 ' column 0 marks a row critical, even when columns 3 and 6 are blank.
-                _criticalFileList.Add(rfn.ToUpper)
+                _criticalFileList.Add(values(3).ToUpper)
 
             End If
         Next
@@ -606,7 +598,7 @@ Public Class classLayerRules
 
     Private Function LoadRuleLevels(ByVal worksheet As Worksheet, ByVal sharedStrings As SharedStringTable) As BRIRINIX_LevelRulesFileData
 
-        Dim odoLevelRulesFileData As BRIRINIX_LevelRulesFileData = New BRIRINIX_LevelRulesFileData()
+        Dim levelRulesFileData As BRIRINIX_LevelRulesFileData = New BRIRINIX_LevelRulesFileData()
 
         Dim rows As IEnumerable(Of Row) = worksheet.Descendants(Of Row)().Where(Function(row) row.RowIndex.Value > 1).[Select](Function(row) row)
 
@@ -639,25 +631,25 @@ Public Class classLayerRules
                 ' name, 6 layer name, 8 colour, 9 linestyle, 10 linetype, 11 weight, 16 platform.
                 If values(4) <> "" AndAlso (values(0) = "" Or values(0) = "D") Then
 
-                    Dim qLevelRuleData As clsLayer = New clsLayer()
+                    Dim layer As clsLayer = New clsLayer()
 
                     If Not ruleTable.ContainsKey(values(4)) Then
                         Dim clsLayerList As New List(Of clsLayer)
 
-                        qLevelRuleData.layerName = values(6)
-                        qLevelRuleData.critical = values(3)
+                        layer.layerName = values(6)
+                        layer.critical = values(3)
 
-                        qLevelRuleData.color = values(8)
-                        qLevelRuleData.linestyle = values(9)
-                        qLevelRuleData.linetype = values(10)
-                        qLevelRuleData.weight = values(11)
-                        qLevelRuleData.platform = values(16)
+                        layer.color = values(8)
+                        layer.linestyle = values(9)
+                        layer.linetype = values(10)
+                        layer.weight = values(11)
+                        layer.platform = values(16)
                         If values(0) = "D" Then
-                            qLevelRuleData.isLegacy = True
+                            layer.isLegacy = True
                         Else
-                            qLevelRuleData.isLegacy = False
+                            layer.isLegacy = False
                         End If
-                        clsLayerList.Add(qLevelRuleData)
+                        clsLayerList.Add(layer)
                         ruleTable.Add(values(4), clsLayerList)
                     Else
                         'for the non-unque names
@@ -677,20 +669,20 @@ Public Class classLayerRules
                         Next
                         If foundLayername = False And (values(0) = "" Or values(0) = "D") Then
                             'Not found
-                            qLevelRuleData.layerName = values(6)
-                            qLevelRuleData.critical = values(3)
+                            layer.layerName = values(6)
+                            layer.critical = values(3)
 
-                            qLevelRuleData.color = values(8)
-                            qLevelRuleData.linestyle = values(9)
-                            qLevelRuleData.linetype = values(10)
-                            qLevelRuleData.weight = values(11)
-                            qLevelRuleData.platform = values(16)
+                            layer.color = values(8)
+                            layer.linestyle = values(9)
+                            layer.linetype = values(10)
+                            layer.weight = values(11)
+                            layer.platform = values(16)
                             If values(0) = "D" Then
-                                qLevelRuleData.isLegacy = True
+                                layer.isLegacy = True
                             Else
-                                qLevelRuleData.isLegacy = False
+                                layer.isLegacy = False
                             End If
-                            clsLayerList.Add(qLevelRuleData)
+                            clsLayerList.Add(layer)
 
                         End If
 
@@ -731,12 +723,12 @@ Public Class classLayerRules
                     qLevelRuleData.isLegacy = False
                 End If
 
-                odoLevelRulesFileData.LevelRuleData.Add(qLevelRuleData)
+                levelRulesFileData.LevelRuleData.Add(qLevelRuleData)
             End If
 
         Next
 
-        Return odoLevelRulesFileData
+        Return levelRulesFileData
     End Function
 
 End Class
