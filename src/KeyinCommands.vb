@@ -151,16 +151,16 @@ Public Class KeyinCommands
     ''' ordered by path. The same path given twice makes Add throw.
     ''' </summary>
     Public Shared Function SortFilesBySize(ByVal projFiles As List(Of String)) As List(Of String)
-        Dim tempDic As New SortedDictionary(Of String, String)
+        Dim filesBySize As New SortedDictionary(Of String, String)
         Dim returnlist As New List(Of String)
         For Each fileDgn As String In projFiles
             Dim fileDgnInfo As New FileInfo(fileDgn)
             Dim fileDgnLength As String = fileDgnInfo.Length.ToString.PadLeft(16, "0"c)
-            tempDic.Add(fileDgnLength & "-" & fileDgn, fileDgn)
+            filesBySize.Add(fileDgnLength & "-" & fileDgn, fileDgn)
         Next
 
         Dim count As Integer = 0
-        For Each dgn As KeyValuePair(Of String, String) In tempDic
+        For Each dgn As KeyValuePair(Of String, String) In filesBySize
             returnlist.Add(dgn.Value)
         Next dgn
         Return returnlist
@@ -180,16 +180,16 @@ Public Class KeyinCommands
             Dim batchForm As New frmFolderPicker
             Dim clearQueue As Boolean = False
             Dim cancelSelected As Boolean = False
-            Dim OrginalFilename As String = uStnQCInspector.m_App.ActiveDesignFile.FullName
+            Dim originalFilename As String = uStnQCInspector.m_App.ActiveDesignFile.FullName
             Dim activeModelname As String = m_App.ActiveModelReference.Name
             Dim detailedReport As Boolean = False
             ' Stays set for the whole batch, and is cleared when the original file is reopened or
             ' the dialog is cancelled.
             suppressFileCloseCheck = True
-            Dim firstTimeOpenDialog As Boolean = False
+            Dim dialogFinished As Boolean = False
             ' The dialog reopens when the report name is cancelled or no files are chosen. The
             ' loop ends after one run, or when the dialog itself is cancelled.
-            While firstTimeOpenDialog = False
+            While dialogFinished = False
                 batchForm.Text = "QC Batch (v" & My.Application.Info.Version.ToString & ")"
                 Dim folderName As String = uStnQCInspector.m_App.ActiveDesignFile.Path
                 batchForm.txtFolder.Text = folderName
@@ -209,9 +209,9 @@ Public Class KeyinCommands
                     Dim reportName As String = goodReportFilename(batchForm.txtReportName.Text, batchForm.txtFolder.Text)
                     If reportName = "" Then
                         'Cancel event detected in "goodReportFilename" routine
-                        firstTimeOpenDialog = False
+                        dialogFinished = False
                     Else
-                        firstTimeOpenDialog = True
+                        dialogFinished = True
 
                         Dim processList As New List(Of String)
                         If batchForm.lbFilesToProcess.Items.Count > 0 Then
@@ -228,7 +228,7 @@ Public Class KeyinCommands
                             End If
                         Else
                             MsgBox("No files are selected to process", MsgBoxStyle.Information)
-                            firstTimeOpenDialog = False
+                            dialogFinished = False
                         End If
                     End If
                 Else
@@ -236,7 +236,7 @@ Public Class KeyinCommands
                     ' never shown again after disposal.
                     batchForm.Close()
                     batchForm.Dispose()
-                    firstTimeOpenDialog = True
+                    dialogFinished = True
                     cancelSelected = True
                     suppressFileCloseCheck = False
                 End If
@@ -244,7 +244,7 @@ Public Class KeyinCommands
             If cancelSelected = False Then
 
                 Dim designFile As MicroStationDGN.DesignFile
-                designFile = m_App.OpenDesignFile(OrginalFilename, False, Bentley.Interop.MicroStationDGN.MsdV7Action.msdV7ActionAsk)
+                designFile = m_App.OpenDesignFile(originalFilename, False, Bentley.Interop.MicroStationDGN.MsdV7Action.msdV7ActionAsk)
                 uStnQCInspector.m_App.ActiveDesignFile.Models.Item(activeModelname).Activate()
                 suppressFileCloseCheck = False
             End If
@@ -267,10 +267,10 @@ Public Class KeyinCommands
     ''' </summary>
     Public Shared Sub QCQuick(ByVal filename As String, ByVal interactive As Boolean, ByVal showStatus As Boolean)
         If validRuleFile = True Then
-            Dim QCQuickClick As String = "QC Quick (v" & My.Application.Info.Version.ToString & ")"
+            Dim qcQuickTitle As String = "QC Quick (v" & My.Application.Info.Version.ToString & ")"
             ' This title must match the one BuildDataGridView gives its form, version included.
             ' While that window is open, a new check does nothing.
-            Dim ptr As System.IntPtr = FindWindow(Nothing, QCQuickClick)
+            Dim ptr As System.IntPtr = FindWindow(Nothing, qcQuickTitle)
             Dim ptrzero As System.IntPtr = New System.IntPtr(0)
             If ptr <> ptrzero Then
                 Exit Sub
@@ -370,8 +370,8 @@ Public Class KeyinCommands
         If validRuleFile = True Then
             ' This title must match the one BuildTranslationDataGridView gives its form, version
             ' included.
-            Dim QCTranslationClick As String = "QC Legacy (v" & My.Application.Info.Version.ToString & ")"
-            Dim ptr As System.IntPtr = FindWindow(Nothing, QCTranslationClick)
+            Dim qcLegacyTitle As String = "QC Legacy (v" & My.Application.Info.Version.ToString & ")"
+            Dim ptr As System.IntPtr = FindWindow(Nothing, qcLegacyTitle)
             Dim ptrzero As System.IntPtr = New System.IntPtr(0)
             If ptr <> ptrzero Then
                 Exit Sub
@@ -780,30 +780,30 @@ Public Class KeyinCommands
         Dim fileMask As String = FDOT.CADD.Standards.Files.GetFileMask(nameOfFile)
         rule = FDOT.CADD.Standards.Files.GetRuleName(nameOfFile)
 
-        Dim detailedReport As Boolean = False
+        Dim fullScan As Boolean = False
         Dim inCorrectFolder As Boolean = False
         ' With detailReport the folder result is only recorded and the file is scanned anyway.
         ' Without it, a file outside its discipline folder is not scanned.
         If detailReport = True Then
-            detailedReport = True
+            fullScan = True
             inCorrectFolder = FDOT.CADD.Standards.Files.IsFileInCorrectDirectory((filename).ToLower)
         Else
-            detailedReport = FDOT.CADD.Standards.Files.IsFileInCorrectDirectory((filename).ToLower)
+            fullScan = FDOT.CADD.Standards.Files.IsFileInCorrectDirectory((filename).ToLower)
             inCorrectFolder = FDOT.CADD.Standards.Files.IsFileInCorrectDirectory((filename).ToLower)
         End If
 
-        Dim invalidRule As Boolean = False
+        Dim ruleFound As Boolean = False
         ' In VB string comparison Nothing equals "", so a null rule name and an empty one both
-        ' fail the first test and force detailedReport to False. invalidRule ends True only when a
+        ' fail the first test and force fullScan to False. ruleFound ends True only when a
         ' rule name was found.
         If rule <> vbNullString Then
             If rule <> String.Empty Then
-                invalidRule = True
+                ruleFound = True
             Else
-                detailedReport = False
+                fullScan = False
             End If
         Else
-            detailedReport = False
+            fullScan = False
         End If
 
         Dim failedToOpenFile As Boolean = False
@@ -857,10 +857,10 @@ Public Class KeyinCommands
             result.numErrors = -1
             result.lastModifiedDate = "Corrupt Design File"
             result.lastSavedBy = "Corrupt Design File"
-            result.isFileInCorrectFolder = detailedReport
+            result.isFileInCorrectFolder = fullScan
             result.isFileInCorrectFolderDetail = inCorrectFolder
             Return result
-        ElseIf invalidRule = True AndAlso detailedReport = True Then
+        ElseIf ruleFound = True AndAlso fullScan = True Then
 
             Dim exceptionList As New List(Of ruleExceptions)
             Dim tempExceptionList As New Dictionary(Of String, exceptionEntry)
@@ -872,21 +872,21 @@ Public Class KeyinCommands
 
                 ' These lists and the caches are created once per file and shared by every model
                 ' in it.
-                Dim tempList0 As List(Of String) = New List(Of String)
-                Dim tempList00 As List(Of String) = New List(Of String)
-                Dim tempDict As New Dictionary(Of String, Integer)
-                Dim tempList2 As New List(Of Integer)
+                Dim validModelLayers As List(Of String) = New List(Of String)
+                Dim invalidModelLayers As List(Of String) = New List(Of String)
+                Dim criticalLayers As New Dictionary(Of String, Integer)
+                Dim criticalLayerNumbers As New List(Of Integer)
                 For Each modref As MicroStationDGN.ModelReference In designFile.Models
                     If Not scanningCanceled Then
                         ' Attached models are skipped, and no further model is scanned once a
                         ' cancel has been requested.
                         If modref.IsAttachment = False Then
-                            scanModel(modref, tempList0, tempList00, lvlList, validModelLevelNames, validModelLevelNumbers, tempDict, tempList2, fileMask, detailReport, errorCount, entitycount, invalidLayerEncountered, entityErrorList, modref.Name, rule, exceptionList, tempExceptionList, interactive, showStatus, strlist)
+                            scanModel(modref, validModelLayers, invalidModelLayers, lvlList, validModelLevelNames, validModelLevelNumbers, criticalLayers, criticalLayerNumbers, fileMask, detailReport, errorCount, entitycount, invalidLayerEncountered, entityErrorList, modref.Name, rule, exceptionList, tempExceptionList, interactive, showStatus, strlist)
                         End If
                     End If
                 Next
-                tempList0.Clear()
-                tempList00.Clear()
+                validModelLayers.Clear()
+                invalidModelLayers.Clear()
             Catch exB As Exception
                 MessageBox.Show(exB.Message)
                 Debug.Print("Error in uStnQCInspector.ScanFile routine")
@@ -914,13 +914,13 @@ Public Class KeyinCommands
                 ' = 99.7, and Int gives 99. A very small error share such as 1 in 100000 truncates
                 ' to 0 and would read 100, which the clamp below turns into 99.
                 Dim percentage As Double = (1 - (Int(errorCount / entitycount * 10000) / 10000)) * 100
-                Dim assignVar As Integer = CInt(Int(percentage))
+                Dim wholePercent As Integer = CInt(Int(percentage))
                 ' A file with at least one error must never report 100, because QCQuick and
                 ' BuildReport treat percent = 100 as "no errors" and then skip the error grid.
-                If assignVar = 100 Then
-                    assignVar = 99
+                If wholePercent = 100 Then
+                    wholePercent = 99
                 End If
-                fileStats.percent = assignVar
+                fileStats.percent = wholePercent
                 fileStats.inValidLayersPresent = invalidLayerEncountered
             ElseIf errorCount > 0 And errorCount = entitycount Then
                 fileStats.percent = 0
@@ -937,7 +937,7 @@ Public Class KeyinCommands
             End If
 
             Return fileStats
-        ElseIf invalidRule = False AndAlso detailedReport = False Then
+        ElseIf ruleFound = False AndAlso fullScan = False Then
             If openedForProgram Then designFile.Close()
             Dim fileStats As New clsFileError
             fileStats.inValidFilename = True
@@ -950,7 +950,7 @@ Public Class KeyinCommands
             fileStats.fileHash = filesHash
             fileStats.isFileInCorrectFolderDetail = inCorrectFolder
             Return fileStats
-        ElseIf invalidRule = True And detailedReport = False Then
+        ElseIf ruleFound = True And fullScan = False Then
             If openedForProgram Then designFile.Close()
             Dim fileStats As New clsFileError
             fileStats.inValidFilename = False
@@ -1030,22 +1030,22 @@ Public Class KeyinCommands
         Try
             Dim elementIndex As Integer = 0
 
-            Dim thisEnum As New frmLayerLoading
+            Dim loadingForm As New frmLayerLoading
             myElements = BuildElementEnumerator(modref)
 
-            thisEnum.Label1.Text = "Scanning Model: " & modref.Name
-            thisEnum.Refresh()
+            loadingForm.Label1.Text = "Scanning Model: " & modref.Name
+            loadingForm.Refresh()
             If interactive = True Then
-                thisEnum.Show()
+                loadingForm.Show()
                 Application.DoEvents()
             ElseIf showStatus Then
-                thisEnum.Show()
+                loadingForm.Show()
                 Application.DoEvents()
             End If
 
             ' And evaluates both operands, so MoveNext runs before the cancel flag is read on each
             ' pass. A cancel only ends the loop between elements.
-            While myElements.MoveNext() And thisEnum.mycancel = False
+            While myElements.MoveNext() And loadingForm.mycancel = False
 
                 ' Only elements from the model's own file are checked. Anything else is skipped,
                 ' with a message box showing its ID.
@@ -1059,15 +1059,15 @@ Public Class KeyinCommands
             End While
             ' A cancel here sets the shared flag. That stops ScanFile from scanning further models
             ' and stops callers from writing a report.
-            If thisEnum.mycancel = True Then
+            If loadingForm.mycancel = True Then
                 scanningCanceled = True
             End If
             If interactive = True Then
-                thisEnum.Close()
-                thisEnum.Dispose()
+                loadingForm.Close()
+                loadingForm.Dispose()
             ElseIf showStatus Then
-                thisEnum.Close()
-                thisEnum.Dispose()
+                loadingForm.Close()
+                loadingForm.Dispose()
             End If
 
             myElements.Reset()
@@ -1138,39 +1138,38 @@ Public Class KeyinCommands
 
                 End If
 
-                Dim levelName As String = ""
                 Try
-                    Dim testLVLName As String = String.Empty
+                    Dim levelName As String = String.Empty
                     Try
                         ' The level name comes from the level returned by FixCorruptElements when
                         ' it has one. Otherwise it comes from element.Level, or it stays empty
                         ' when both reads fail.
-                        testLVLName = element.Level.Name
+                        levelName = element.Level.Name
                     Catch exx As Exception
 
                     End Try
 
                     If lvl IsNot Nothing Then
-                        testLVLName = lvl.Name
+                        levelName = lvl.Name
                     End If
 
                     Dim entityHasError As Boolean = False
                     Dim entityHasOverride As Boolean = False
-                    Dim exceptionEntry1 As New ruleExceptions
+                    Dim elementException As New ruleExceptions
                     Dim entError As New clsEntityError
                     ' The model name, not the element, decides which rules apply. Any model whose
                     ' name ends in "-3d", in any case, gets the 3D rules.
                     If modRef.Name.ToLower.EndsWith("-3d") Then
                         'checking level of 3d model elements
                         Try
-                            Check3DModel(element, testLVLName, entError, entityHasError, inValidModelLayers, validModelLayers, validLevelNames, validLevelNumbers, criticalLayers, criticalLayerNumbers, levelList, detailReport, exceptionList, exceptionEntry1, entityHasOverride, isCellSubElement, rule)
+                            Check3DModel(element, levelName, entError, entityHasError, inValidModelLayers, validModelLayers, validLevelNames, validLevelNumbers, criticalLayers, criticalLayerNumbers, levelList, detailReport, exceptionList, elementException, entityHasOverride, isCellSubElement, rule)
                         Catch ex As Exception
                             Dim test As Integer = 0
                         End Try
                     Else
                         'check level of 2d model elements
                         Try
-                            Check2DModel(element, testLVLName, entError, entityHasError, inValidModelLayers, validModelLayers, validLevelNames, validLevelNumbers, criticalLayers, criticalLayerNumbers, levelList, detailReport, exceptionList, exceptionEntry1, entityHasOverride, isCellSubElement, rule)
+                            Check2DModel(element, levelName, entError, entityHasError, inValidModelLayers, validModelLayers, validLevelNames, validLevelNumbers, criticalLayers, criticalLayerNumbers, levelList, detailReport, exceptionList, elementException, entityHasOverride, isCellSubElement, rule)
                         Catch ex As Exception
                             Dim test As Integer = 0
                         End Try
@@ -1178,9 +1177,9 @@ Public Class KeyinCommands
                     End If
                     Try
                         If entityHasError = True Then
-                            ' exceptionOverides always returns False for cell sub-elements, so an
+                            ' exceptionOverrides always returns False for cell sub-elements, so an
                             ' exception row can never excuse an error inside a cell.
-                            If exceptionOverides(exceptionList, element, exceptionEntry1, isCellSubElement) = False Then
+                            If exceptionOverrides(exceptionList, element, elementException, isCellSubElement) = False Then
                                 entError.isCellSubElement = isCellSubElement
                                 If isCellSubElement Then
 
@@ -1217,7 +1216,7 @@ Public Class KeyinCommands
                     Try
                         If entityHasOverride = True Then
 
-                            recordException(fileExceptions, exceptionEntry1)
+                            recordException(fileExceptions, elementException)
 
                         End If
                     Catch exxx As Exception
@@ -1306,7 +1305,7 @@ Public Class KeyinCommands
                                         ByVal levelList As List(Of FDOT.CADD.Standards.Domain.MsLevelData), _
                                         ByVal detailReport As Boolean, _
                                         ByVal exceptionList As List(Of ruleExceptions), _
-                                        ByRef exceptionEntry1 As ruleExceptions, _
+                                        ByRef elementException As ruleExceptions, _
                                         ByRef entityHasOverride As Boolean, _
                                         ByRef isCellSubElement As Boolean, _
                                         ByRef rule As String _
@@ -1327,7 +1326,7 @@ Public Class KeyinCommands
             End If
             ' For cell sub-elements the exception lookup is skipped, so they are always errors
             ' here.
-            If isCellSubElement = True OrElse exceptionOverides(exceptionList, ele, exceptionEntry1, isCellSubElement) = False Then
+            If isCellSubElement = True OrElse exceptionOverrides(exceptionList, ele, elementException, isCellSubElement) = False Then
                 If detailReport = True Then entError.invalidlayer = levelName
                 entError.isCellSubElement = isCellSubElement
                 entityHasError = True
@@ -1361,7 +1360,7 @@ Public Class KeyinCommands
                                     ByVal levelList As List(Of FDOT.CADD.Standards.Domain.MsLevelData), _
                                     ByVal detailReport As Boolean, _
                                     ByVal exceptionList As List(Of ruleExceptions), _
-                                    ByRef exceptionEntry1 As ruleExceptions, _
+                                    ByRef elementException As ruleExceptions, _
                                     ByRef entityHasOverride As Boolean, _
                                     ByVal isCellSubElement As Boolean, _
                                     ByVal rule As String _
@@ -1376,10 +1375,10 @@ Public Class KeyinCommands
             ' If the element's own level name fails the pattern, the standard name for its level
             ' number is tried. When that name fits, it replaces the level name for all later
             ' checks.
-            Dim mydesignlevelname As String = GetLevelnameFromNumber(ele.Level.Number, ele.Level.Name, levelList)
-            If mydesignlevelname.ToLower.EndsWith("_pm") = True Or mydesignlevelname.ToLower.EndsWith("_px") = True Or mydesignlevelname.ToLower.EndsWith("_em") = True Or mydesignlevelname.ToLower.EndsWith("_ex") = True Or mydesignlevelname.ToLower.StartsWith("clipdrawingbound_dp") Then
+            Dim standardLevelName As String = GetLevelnameFromNumber(ele.Level.Number, ele.Level.Name, levelList)
+            If standardLevelName.ToLower.EndsWith("_pm") = True Or standardLevelName.ToLower.EndsWith("_px") = True Or standardLevelName.ToLower.EndsWith("_em") = True Or standardLevelName.ToLower.EndsWith("_ex") = True Or standardLevelName.ToLower.StartsWith("clipdrawingbound_dp") Then
                 passthruStatus = True
-                levelName = mydesignlevelname
+                levelName = standardLevelName
             End If
         End If
         ' With rule "open" a 3D element is not checked at all. The 2D path, by contrast, still
@@ -1419,7 +1418,7 @@ Public Class KeyinCommands
                 If Not inValidModelLayers.Contains(levelName.ToLower) Then
                     inValidModelLayers.Add(levelName.ToLower)
                 End If
-                If exceptionOverides(exceptionList, ele, exceptionEntry1, isCellSubElement) = False Then
+                If exceptionOverrides(exceptionList, ele, elementException, isCellSubElement) = False Then
                     If detailReport = True Then entError.invalidlayer = levelName
                     entityHasError = True
                 Else
@@ -1628,14 +1627,14 @@ Public Class KeyinCommands
         Dim entityErrorList As New clsEntityErrorList
         entitycount = 0
         errorCount = 0
-        Dim theRuleName As String = StripFilename(filename)
+        Dim fileMask As String = StripFilename(filename)
         Dim invalidRule As Boolean = False
 
         Dim filestatus2 As New FileInfo(filename)
         Dim nameOfFile = filestatus2.Name
 
-        theRuleName = FDOT.CADD.Standards.Files.GetFileMask(nameOfFile)
-        Dim appname As String = FDOT.CADD.Standards.Files.GetRuleName(theRuleName)
+        fileMask = FDOT.CADD.Standards.Files.GetFileMask(nameOfFile)
+        Dim rule As String = FDOT.CADD.Standards.Files.GetRuleName(fileMask)
 
         'Activate the file; one opened for program is closed again once its result is made
         Dim openedForProgram As Boolean = False
@@ -1652,7 +1651,7 @@ Public Class KeyinCommands
         End Try
 
 
-        If appname <> String.Empty Then
+        If rule <> String.Empty Then
             Dim exceptionList As New List(Of ruleExceptions)
             Dim tempExceptionList As New Dictionary(Of String, exceptionEntry)
             Try
@@ -1661,7 +1660,7 @@ Public Class KeyinCommands
                 For Each modref As MicroStationDGN.ModelReference In designFile.Models
                     If Not scanningCanceled Then
                         If modref.IsAttachment = False Then
-                            scanTranslationModel(modref, theRuleName, detailReport, errorCount, entitycount, entityErrorList, appname, interactive, showStatus, strlist)
+                            scanTranslationModel(modref, fileMask, detailReport, errorCount, entitycount, entityErrorList, rule, interactive, showStatus, strlist)
                         End If
 
                     End If
@@ -1672,7 +1671,7 @@ Public Class KeyinCommands
             If openedForProgram Then designFile.Close()
 
             Dim fileStats As New clsFileError
-            If FDOT.CADD.Standards.Files.IsCriticalFile(theRuleName) Then
+            If FDOT.CADD.Standards.Files.IsCriticalFile(fileMask) Then
                 fileStats.isCriticalFile = True
             Else
                 fileStats.isCriticalFile = False
@@ -1682,7 +1681,7 @@ Public Class KeyinCommands
             fileStats.numErrors = errorCount
             fileStats.lastSavedBy = lastSavedBy
             fileStats.lastModifiedDate = lastmodDate
-            fileStats.ruleFilename = appname
+            fileStats.ruleFilename = rule
             ' This dictionary is always empty, so legacy results list no exceptions.
             fileStats.fileExceptions = tempExceptionList
 
@@ -1690,11 +1689,11 @@ Public Class KeyinCommands
             ' errors give 100.
             If errorCount > 0 And errorCount <> entitycount Then
                 Dim percentage As Double = (1 - (Int(errorCount / entitycount * 10000) / 10000)) * 100
-                Dim assignVar As Integer = CInt(Int(percentage))
-                If assignVar = 100 Then
-                    assignVar = 99
+                Dim wholePercent As Integer = CInt(Int(percentage))
+                If wholePercent = 100 Then
+                    wholePercent = 99
                 End If
-                fileStats.percent = assignVar
+                fileStats.percent = wholePercent
                 fileStats.inValidLayersPresent = invalidLayerEncountered
             ElseIf errorCount > 0 And errorCount = entitycount Then
                 fileStats.percent = 0
@@ -1775,19 +1774,19 @@ Public Class KeyinCommands
             Dim counter As Integer = 0
             Dim myElements As Bentley.Interop.MicroStationDGN.ElementEnumerator = modref.Scan(o_strategy)
 
-            Dim thisEnum As New frmLayerLoading
+            Dim loadingForm As New frmLayerLoading
 
-            thisEnum.Label1.Text = "Scanning Model: " & modref.Name
-            thisEnum.Refresh()
+            loadingForm.Label1.Text = "Scanning Model: " & modref.Name
+            loadingForm.Refresh()
             If interactive = True Then
-                thisEnum.Show()
+                loadingForm.Show()
                 Application.DoEvents()
             ElseIf showStatus Then
-                thisEnum.Show()
+                loadingForm.Show()
                 Application.DoEvents()
             End If
 
-            While myElements.MoveNext() And thisEnum.mycancel = False
+            While myElements.MoveNext() And loadingForm.mycancel = False
                 Dim lvl As MicroStationDGN.Level
                 Try
                     If myElements.Current.Type <> Bentley.Interop.MicroStationDGN.MsdElementType.msdElementTypeCellHeader _
@@ -1821,8 +1820,8 @@ Public Class KeyinCommands
                     If lvl IsNot Nothing Then
                         Dim entityHasError As Boolean = False
                         Dim entError As New clsEntityError
-                        Dim test As FDOT.CADD.Standards.Domain.MsLevelData = FDOT.CADD.Standards.Levels.GetLevel(lvl.Name)
-                        If test.Inactive = True Then
+                        Dim standardLevel As FDOT.CADD.Standards.Domain.MsLevelData = FDOT.CADD.Standards.Levels.GetLevel(lvl.Name)
+                        If standardLevel.Inactive = True Then
                             entityHasError = True
                         End If
                         If entityHasError = True Then
@@ -1844,15 +1843,15 @@ Public Class KeyinCommands
 
 
             End While
-            If thisEnum.mycancel = True Then
+            If loadingForm.mycancel = True Then
                 scanningCanceled = True
             End If
             If interactive = True Then
-                thisEnum.Close()
-                thisEnum.Dispose()
+                loadingForm.Close()
+                loadingForm.Dispose()
             ElseIf showStatus Then
-                thisEnum.Close()
-                thisEnum.Dispose()
+                loadingForm.Close()
+                loadingForm.Dispose()
             End If
 
 
@@ -1886,7 +1885,7 @@ Public Class KeyinCommands
     ''' fields: level (case-insensitive), colour, weight and line style name. Cell sub-elements
     ''' never match, and only the first maxExceptions rows are tried.
     ''' </summary>
-    Private Shared Function exceptionOverides(ByVal exceptionList As List(Of ruleExceptions), ByVal ele As MicroStationDGN.Element, ByRef exceptionEntry As ruleExceptions, ByVal isCellSubElement As Boolean) As Boolean
+    Private Shared Function exceptionOverrides(ByVal exceptionList As List(Of ruleExceptions), ByVal ele As MicroStationDGN.Element, ByRef exceptionEntry As ruleExceptions, ByVal isCellSubElement As Boolean) As Boolean
         Dim counter As Integer = 0
 
         Try
