@@ -69,7 +69,7 @@ Public Class KeyinCommands
         Dim files As List(Of String) = New List(Of String)
         If hasQCProjectRun = False Then
             Dim frm As New frmSelectProject
-            Dim dlg As DialogResult = frm.ShowDialog
+            frm.ShowDialog()
             If String.IsNullOrEmpty(frm.selectedFolder) = False Then
                 hasQCProjectRun = True
                 selectedFolder = frm.selectedFolder
@@ -79,7 +79,6 @@ Public Class KeyinCommands
                         ' key-in after the run clears it. Both go through the input queue rather
                         ' than calling QCStop and QCStart directly.
                         m_App.CadInputQueue.SendKeyin("qcinspector qcstop")
-                        Dim resultCounter As Integer = 1
 
                         ' In Directory.GetFiles a three-letter extension pattern also matches
                         ' longer extensions that start with it, so files such as .dgnlib are
@@ -87,20 +86,18 @@ Public Class KeyinCommands
                         For Each file As String In Directory.GetFiles(selectedFolder, "*.dgn", System.IO.SearchOption.AllDirectories)
                             files.Add(file)
                         Next
-                        Dim templst As New List(Of String)
-                        ' templst is the same list as files, not a copy. Sort orders the paths
-                        ' alphabetically, and the scan and the report follow that order.
-                        templst = files
-                        templst.Sort()
-                        If templst.Count > 0 Then
+                        ' Sort orders the paths alphabetically, and the scan and the report follow
+                        ' that order.
+                        files.Sort()
+                        If files.Count > 0 Then
                             Dim QCResults As New Dictionary(Of String, clsFileError)
                             Dim entityErrors As New Dictionary(Of String, clsEntityErrorList)
                             Cursor.Current = Cursors.WaitCursor
-                            If Not templst Is Nothing Then
-                                If templst.Count > 0 Then
+                            If Not files Is Nothing Then
+                                If files.Count > 0 Then
                                     ' Projects get no detailed report, so ScanFile skips files
                                     ' outside their discipline folder.
-                                    ProcessFiles(templst, QCResults, entityErrors, False)
+                                    ProcessFiles(files, QCResults, entityErrors, False)
                                     If Not scanningCanceled Then
                                         BuildReport(selectedFolder & "\_meta_info\ProjectQCReport.txt", QCResults, entityErrors, False)
                                     End If
@@ -159,7 +156,6 @@ Public Class KeyinCommands
             filesBySize.Add(fileDgnLength & "-" & fileDgn, fileDgn)
         Next
 
-        Dim count As Integer = 0
         For Each dgn As KeyValuePair(Of String, String) In filesBySize
             returnlist.Add(dgn.Value)
         Next dgn
@@ -178,7 +174,6 @@ Public Class KeyinCommands
     Public Shared Sub QCBatch(ByVal unparsed As String)
         If validRuleFile = True Then
             Dim batchForm As New frmFolderPicker
-            Dim clearQueue As Boolean = False
             Dim cancelSelected As Boolean = False
             Dim originalFilename As String = uStnQCInspector.m_App.ActiveDesignFile.FullName
             Dim activeModelname As String = m_App.ActiveModelReference.Name
@@ -243,8 +238,7 @@ Public Class KeyinCommands
             End While
             If cancelSelected = False Then
 
-                Dim designFile As MicroStationDGN.DesignFile
-                designFile = m_App.OpenDesignFile(originalFilename, False, Bentley.Interop.MicroStationDGN.MsdV7Action.msdV7ActionAsk)
+                m_App.OpenDesignFile(originalFilename, False, Bentley.Interop.MicroStationDGN.MsdV7Action.msdV7ActionAsk)
                 uStnQCInspector.m_App.ActiveDesignFile.Models.Item(activeModelname).Activate()
                 suppressFileCloseCheck = False
             End If
@@ -271,13 +265,11 @@ Public Class KeyinCommands
             ' This title must match the one BuildDataGridView gives its form, version included.
             ' While that window is open, a new check does nothing.
             Dim ptr As System.IntPtr = FindWindow(Nothing, qcQuickTitle)
-            Dim ptrzero As System.IntPtr = New System.IntPtr(0)
-            If ptr <> ptrzero Then
+            If ptr <> IntPtr.Zero Then
                 Exit Sub
             End If
             scanningCanceled = False
             Dim errorMessage As String = ""
-            Dim numberOfExceptions As Integer = 2
             Dim exceptionList As New List(Of String)
             Dim fileStatistics As New clsFileError
             Dim entityErrors As New Dictionary(Of String, clsEntityErrorList)
@@ -372,13 +364,11 @@ Public Class KeyinCommands
             ' included.
             Dim qcLegacyTitle As String = "QC Legacy (v" & My.Application.Info.Version.ToString & ")"
             Dim ptr As System.IntPtr = FindWindow(Nothing, qcLegacyTitle)
-            Dim ptrzero As System.IntPtr = New System.IntPtr(0)
-            If ptr <> ptrzero Then
+            If ptr <> IntPtr.Zero Then
                 Exit Sub
             End If
             scanningCanceled = False
             Dim errorMessage As String = ""
-            Dim numberOfExceptions As Integer = 2
             Dim exceptionList As New List(Of String)
 
             Dim fileStatistics As clsFileError
@@ -545,7 +535,7 @@ Public Class KeyinCommands
                 Next itm
                 If testErrors > maxErrorToProcess Then
                     If tooManyEntities = False Then
-                        Dim result As DialogResult = MsgBox("Current file contains " & entityErrors.Count & " errors" & vbLf _
+                        MsgBox("Current file contains " & entityErrors.Count & " errors" & vbLf _
                             & "For performance reasons QCInspector will process errors in batches of " & maxErrorToProcess)
                     End If
                     Exit For
@@ -580,12 +570,9 @@ Public Class KeyinCommands
         Try
             Cursor.Current = Cursors.WaitCursor
             Dim frm As New frmTranslationGridView
-            Dim critstatus As String
             If isCriticalFile = True Then
-                critstatus = "Critical File"
                 frm.lblCritical.Text = "Critical File Status: Critical"
             Else
-                critstatus = "Non-Critical File"
                 frm.lblCritical.Text = "Critical File Status: Non-Critical"
             End If
 
@@ -624,7 +611,7 @@ Public Class KeyinCommands
                     t(2) = itm.invalidlayer
                     t(3) = cItem.entErrors.Keys.ElementAtOrDefault(i).High.ToString & cItem.entErrors.Keys.ElementAtOrDefault(i).Low.ToString
                     t(4) = item.Key.ToString
-                    Dim rowIndex As Integer = frm.DataGridView1.Rows.Add(t)
+                    frm.DataGridView1.Rows.Add(t)
 
                     i += 1
                     If testErrors > maxErrorToProcess Then
@@ -634,7 +621,7 @@ Public Class KeyinCommands
                 Next itm
                 If testErrors > maxErrorToProcess Then
                     If tooManyEntities = False Then
-                        Dim result As DialogResult = MsgBox("Current file contains " & entityErrors.Count & " errors" & vbLf _
+                        MsgBox("Current file contains " & entityErrors.Count & " errors" & vbLf _
                             & "For performance reasons QCInspector will process errors in batches of " & maxErrorToProcess)
                     End If
                     Exit For
@@ -700,7 +687,6 @@ Public Class KeyinCommands
                 ' DoEvents lets the progress form repaint, and its cancel be clicked, between
                 ' files.
                 Application.DoEvents()
-                tempFileError = New clsFileError
                 currentfilename = file
                 ' The scan is non-interactive with no status form, so every file other than the
                 ' active one is opened for program.
@@ -730,9 +716,6 @@ Public Class KeyinCommands
                                     ByRef strlist As List(Of String) _
                                     ) As clsFileError
 
-        Dim assemblyLocation As String = Reflection.Assembly.GetExecutingAssembly.Location
-        Dim exePath As String = FDOT.CADD.Standards.Utilities.GetExecutionPath
-
         Dim fi As New FileInfo(filename)
 
         Dim lvlList As New List(Of FDOT.CADD.Standards.Domain.MsLevelData)
@@ -749,7 +732,6 @@ Public Class KeyinCommands
         Dim validModelLevelNumbers As New List(Of String)
         For Each eachlevel As FDOT.CADD.Standards.Domain.MsLevelData In lvlList
             validModelLevelNames.Add(eachlevel.LevelName)
-            Dim levelnum As String = eachlevel.LevelNumber
             validModelLevelNumbers.Add(eachlevel.LevelNumber)
         Next
 
@@ -775,8 +757,7 @@ Public Class KeyinCommands
         Dim entityErrorList As New clsEntityErrorList
         entitycount = 0
         errorCount = 0
-        Dim filestatus2 As New FileInfo(filename)
-        Dim nameOfFile = filestatus2.Name
+        Dim nameOfFile = fi.Name
         Dim fileMask As String = FDOT.CADD.Standards.Files.GetFileMask(nameOfFile)
         rule = FDOT.CADD.Standards.Files.GetRuleName(nameOfFile)
 
@@ -786,10 +767,10 @@ Public Class KeyinCommands
         ' Without it, a file outside its discipline folder is not scanned.
         If detailReport = True Then
             fullScan = True
-            inCorrectFolder = FDOT.CADD.Standards.Files.IsFileInCorrectDirectory((filename).ToLower)
+            inCorrectFolder = FDOT.CADD.Standards.Files.IsFileInCorrectDirectory(filename.ToLower)
         Else
-            fullScan = FDOT.CADD.Standards.Files.IsFileInCorrectDirectory((filename).ToLower)
-            inCorrectFolder = FDOT.CADD.Standards.Files.IsFileInCorrectDirectory((filename).ToLower)
+            fullScan = FDOT.CADD.Standards.Files.IsFileInCorrectDirectory(filename.ToLower)
+            inCorrectFolder = FDOT.CADD.Standards.Files.IsFileInCorrectDirectory(filename.ToLower)
         End If
 
         Dim ruleFound As Boolean = False
@@ -813,7 +794,7 @@ Public Class KeyinCommands
         ' A different file is opened for program only in non-interactive runs, and closed again
         ' once its result is made. Interactive runs, and the active file itself, are scanned
         ' through the active design file.
-        If filename.ToLower <> (m_App.ActiveDesignFile.FullName).ToLower And interactive = False Then
+        If filename.ToLower <> m_App.ActiveDesignFile.FullName.ToLower And interactive = False Then
             Try
                 designFile = m_App.OpenDesignFileForProgram(filename, True)
                 openedForProgram = True
@@ -1016,8 +997,7 @@ Public Class KeyinCommands
         o_strategy.IncludeType(87)
         o_strategy.IncludeType(95)
         o_strategy.IncludeType(105)
-        Dim elements As MicroStationDGN.ElementEnumerator = modReference.Scan(o_strategy)
-        Return elements
+        Return modReference.Scan(o_strategy)
     End Function
 
     ''' <summary>
@@ -1127,16 +1107,9 @@ Public Class KeyinCommands
 
                 Dim lvl As MicroStationDGN.Level = element.Level
 
-                If lvl Is Nothing Then
-                    Dim test As Integer = 0
-                End If
                 ' FixCorruptElements may change and Rewrite the element's level, colour, weight or
                 ' line style, so a scan can write to the design file it is checking.
                 FixCorruptElements(element, lvl, modRef)
-                If lvl Is Nothing Then
-                    Dim test As Integer = 0
-
-                End If
 
                 Try
                     Dim levelName As String = String.Empty
@@ -1164,14 +1137,12 @@ Public Class KeyinCommands
                         Try
                             Check3DModel(element, levelName, entError, entityHasError, inValidModelLayers, validModelLayers, validLevelNames, validLevelNumbers, criticalLayers, criticalLayerNumbers, levelList, detailReport, exceptionList, elementException, entityHasOverride, isCellSubElement, rule)
                         Catch ex As Exception
-                            Dim test As Integer = 0
                         End Try
                     Else
                         'check level of 2d model elements
                         Try
                             Check2DModel(element, levelName, entError, entityHasError, inValidModelLayers, validModelLayers, validLevelNames, validLevelNumbers, criticalLayers, criticalLayerNumbers, levelList, detailReport, exceptionList, elementException, entityHasOverride, isCellSubElement, rule)
                         Catch ex As Exception
-                            Dim test As Integer = 0
                         End Try
 
                     End If
@@ -1190,7 +1161,6 @@ Public Class KeyinCommands
                                         ' model)".
                                         If detailReport Then entError.objType = element.Type.ToString & " [Cell sub-element]  (" & element.Level.Name & ")"
                                     Catch eee As Exception
-                                        Dim test0 As Integer = 0
                                     End Try
                                 Else
                                     If detailReport = True Then entError.objType = element.Type.ToString & " (" & element.Level.Name & ")"
@@ -1211,7 +1181,6 @@ Public Class KeyinCommands
                         End If
 
                     Catch exx As Exception
-                        Dim tets2 As Integer = 0
                     End Try
                     Try
                         If entityHasOverride = True Then
@@ -1220,8 +1189,6 @@ Public Class KeyinCommands
 
                         End If
                     Catch exxx As Exception
-
-                        Dim test2 As Integer = 0
                     End Try
 
                 Catch ex As Exception
@@ -1529,7 +1496,6 @@ Public Class KeyinCommands
             Dim elements As MicroStationDGN.ElementEnumerator = cell.GetSubElements
             Do While elements.MoveNext
 
-                Dim cellelement As MicroStationDGN.Element = elements.Current
                 If elements.Current.IsCellElement Then
                     QCElement(elements.Current, byLevelColor, byLevelWeight, byLevelStyle, entityHasError, entError, detailReport, isCellSubElement)
                 End If
@@ -1540,7 +1506,6 @@ Public Class KeyinCommands
     Private Shared Sub RecurseCellElements(ByVal cell As MicroStationDGN.CellElement, ByVal rule As String)
         Dim elements As MicroStationDGN.ElementEnumerator = cell.GetSubElements
         Do While elements.MoveNext
-            Dim cellelement As MicroStationDGN.Element = elements.Current
             If elements.Current.IsCellElement Then
                 RecurseCellElements(elements.Current, rule)
             Else
@@ -1578,7 +1543,6 @@ Public Class KeyinCommands
     ''' has no by-level flag the result is False, even when a later entry would say True.
     ''' </summary>
     Private Shared Function isLayerCritical(ByVal levelName As String, ByVal levelNumber As Integer, ByRef levelList As List(Of FDOT.CADD.Standards.Domain.MsLevelData)) As Boolean
-        Dim isCritical As Boolean = False
         For Each ld As FDOT.CADD.Standards.Domain.MsLevelData In levelList
             If CDbl(ld.LevelNumber) = levelNumber OrElse ld.LevelName.ToLower = levelName.ToLower Then
                 If ld.IsByLevelColor = True OrElse ld.IsByLevelLineStyle = True OrElse ld.IsByLevelWeight = True Then
@@ -1587,7 +1551,7 @@ Public Class KeyinCommands
                 Return False
             End If
         Next
-        Return isCritical
+        Return False
 
     End Function
 
@@ -1630,15 +1594,14 @@ Public Class KeyinCommands
         Dim fileMask As String = StripFilename(filename)
         Dim invalidRule As Boolean = False
 
-        Dim filestatus2 As New FileInfo(filename)
-        Dim nameOfFile = filestatus2.Name
+        Dim nameOfFile = New FileInfo(filename).Name
 
         fileMask = FDOT.CADD.Standards.Files.GetFileMask(nameOfFile)
         Dim rule As String = FDOT.CADD.Standards.Files.GetRuleName(fileMask)
 
         'Activate the file; one opened for program is closed again once its result is made
         Dim openedForProgram As Boolean = False
-        If filename.ToLower <> (m_App.ActiveDesignFile.FullName).ToLower And interactive = False Then
+        If filename.ToLower <> m_App.ActiveDesignFile.FullName.ToLower And interactive = False Then
             designFile = m_App.OpenDesignFileForProgram(filename, True)
             openedForProgram = True
         Else 'so use the current open file for QC
@@ -1666,7 +1629,7 @@ Public Class KeyinCommands
                     End If
                 Next
             Catch exB As Exception
-                Debug.Print("Error in uStnQCInspector.ScanFile routine")
+                Debug.Print("Error in uStnQCInspector.ScanTranslationFile routine")
             End Try
             If openedForProgram Then designFile.Close()
 
@@ -1730,11 +1693,6 @@ Public Class KeyinCommands
     ''' and their contents are not visited.
     ''' </summary>
     Private Shared Sub scanTranslationModel(ByVal modref As MicroStationDGN.ModelReference, ByVal basefilename As String, ByVal detailReport As Boolean, ByRef errorcount As Integer, ByRef entitycount As Integer, ByRef entErrorList As clsEntityErrorList, ByRef rule As String, ByRef interactive As Boolean, ByVal showStatus As Boolean, ByRef strlist As List(Of String))
-        Dim invalidlevelnamelist As New List(Of String)
-
-
-        Dim consolidatedLayerNames As New List(Of String)
-
         Dim o_strategy As MicroStationDGN.ElementScanCriteria = New MicroStationDGN.ElementScanCriteriaClass
         Try
             'Build a criteria to scan model for graphical elements
@@ -1771,7 +1729,6 @@ Public Class KeyinCommands
             o_strategy.IncludeType(95)
             o_strategy.IncludeType(105)
 
-            Dim counter As Integer = 0
             Dim myElements As Bentley.Interop.MicroStationDGN.ElementEnumerator = modref.Scan(o_strategy)
 
             Dim loadingForm As New frmLayerLoading
@@ -1810,8 +1767,6 @@ Public Class KeyinCommands
                         MsgBox("Corrupt element level definition found")
                     End Try
                 End Try
-                Dim levelName As String = ""
-                counter += 1
                 Dim EachElement As MicroStationDGN.Element = myElements.Current
                 ' The count includes elements whose level is Nothing, which lowers the error
                 ' share.
@@ -1907,7 +1862,6 @@ Public Class KeyinCommands
                 Next
             End If
         Catch ex As Exception
-            Dim nothing23 As Integer = 0
         End Try
 
 
@@ -2109,7 +2063,7 @@ Public Class KeyinCommands
                     Else
                         ' Example: a rule value of "Invalid Rule: ABC encountered" becomes "abc
                         ' (Invalid Rule)". The name comes out lowercased.
-                        Dim invalidRuleName As String = (item.Value.ruleFilename.ToLower.Replace("invalid rule: ", "")).ToLower.Replace(" encountered", "") & " (Invalid Rule)"
+                        Dim invalidRuleName As String = item.Value.ruleFilename.ToLower.Replace("invalid rule: ", "").Replace(" encountered", "") & " (Invalid Rule)"
                         htmlFile.WriteLine("<td>" & invalidRuleName & "</td>")
                     End If
                     htmlFile.WriteLine("<td>" & item.Value.lastSavedBy & "</td>")
@@ -2252,7 +2206,7 @@ Public Class KeyinCommands
                                 If item.Value.ruleFilename.ToLower.Contains("invalid") Then
                                     qcFileitem._QCStatus = "QC Status: Failed (Invalid Rule)"
                                     qcFileitem._ComplianceString = "Compliance: 0%"
-                                    Dim invalidRuleName As String = (item.Value.ruleFilename.ToLower.Replace("invalid rule: ", "")).ToLower.Replace(" encountered", "") & " (Invalid Rule)"
+                                    Dim invalidRuleName As String = item.Value.ruleFilename.ToLower.Replace("invalid rule: ", "").Replace(" encountered", "") & " (Invalid Rule)"
                                     qcFileitem._Rule = "Rule: " & invalidRuleName
                                 Else
                                     If item.Value.percent < passFailPercentage Then
@@ -2277,7 +2231,6 @@ Public Class KeyinCommands
                             newException.description = excRecord.Value.description
                             newException.numEntries = excRecord.Value.numentries
                             newException.numEntriesString = newException.numEntries
-                            Dim newExceptionRule As New KeyValuePair(Of String, QCReport._ExceptionEntry)
                             qcFileitem._ExceptionList.Add(excRecord.Key, newException)
                         Next
                     End If
@@ -2290,7 +2243,7 @@ Public Class KeyinCommands
             'Now write out the report
             Try
                 newReport.WriteQCReportFile(filename)
-                Dim sha1Hashcode As String = newReport.GenerateReportHashcode
+                newReport.GenerateReportHashcode()
             Catch ex As Exception
                 MessageBox.Show(ex.Message)
             End Try
@@ -2311,8 +2264,7 @@ Public Class KeyinCommands
     Public Shared Function getFDOTVersion() As String
         Dim msg As String = "Example Agency Software Version information not found"
         Dim lowerThisExePath As String = System.Reflection.Assembly.GetExecutingAssembly.Location.ToLower
-        Dim versionTextPath As String = lowerThisExePath.ToLower.Replace("apps\ustnqcinspector\ustnqcinspector.dll", "version.txt")
-        Dim foundCount As Integer = 0
+        Dim versionTextPath As String = lowerThisExePath.Replace("apps\ustnqcinspector\ustnqcinspector.dll", "version.txt")
 
         If IO.File.Exists(versionTextPath) Then
             Try
