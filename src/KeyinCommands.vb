@@ -479,10 +479,10 @@ Public Class KeyinCommands
             frm.lblStatus.Text = "QC Compliance: " & percent.ToString & "%   (" & errors.ToString & " error(s) out of " & totalEntities.ToString & " elements checked)"
             frm.LabelRulename.Text = "Rule: " & ruleFilename
 
-            ' t has maxExceptions slots and rows use indices 0 to 8, so maxExceptions must stay at
-            ' least 9. The array is reused for every row, because each Rows.Add copies its values
-            ' into new cells.
-            Dim t(maxExceptions - 1) As String
+            ' rowValues has maxExceptions slots and rows use indices 0 to 8, so maxExceptions must
+            ' stay at least 9. The array is reused for every row, because each Rows.Add copies its
+            ' values into new cells.
+            Dim rowValues(maxExceptions - 1) As String
 
             frm.qcyear = QCYear
             frm.SuspendLayout()
@@ -508,19 +508,19 @@ Public Class KeyinCommands
                         frm.txtModelDetected.Visible = True
                     End If
                     testErrors += 1
-                    t(0) = itm.model
-                    t(1) = itm.objType.Replace("msdElementType", "")
-                    t(2) = itm.invalidlayer
-                    t(3) = itm.invalidColor
-                    t(4) = itm.invalidWeight
-                    t(5) = itm.invalidLineType
+                    rowValues(0) = itm.model
+                    rowValues(1) = itm.objType.Replace("msdElementType", "")
+                    rowValues(2) = itm.invalidlayer
+                    rowValues(3) = itm.invalidColor
+                    rowValues(4) = itm.invalidWeight
+                    rowValues(5) = itm.invalidLineType
                     ' Keys and Values enumerate in the same order, so key i belongs to itm. The ID
                     ' text joins High and Low with no separator: High 0 and Low 1234 give "01234".
                     ' Each ElementAtOrDefault walks the keys from the start.
-                    t(6) = cItem.entErrors.Keys.ElementAtOrDefault(i).High.ToString & cItem.entErrors.Keys.ElementAtOrDefault(i).Low.ToString
-                    t(7) = item.Key.ToString
-                    t(8) = itm.featureDefinition.Replace(">~Lin", "")
-                    Dim rowIndex As Integer = frm.DataGridView1.Rows.Add(t)
+                    rowValues(6) = cItem.entErrors.Keys.ElementAtOrDefault(i).High.ToString & cItem.entErrors.Keys.ElementAtOrDefault(i).Low.ToString
+                    rowValues(7) = item.Key.ToString
+                    rowValues(8) = itm.featureDefinition.Replace(">~Lin", "")
+                    Dim rowIndex As Integer = frm.DataGridView1.Rows.Add(rowValues)
                     If itm.model.ToLower.EndsWith("-3d") Then
                         frm.DataGridView1.Rows(rowIndex).DefaultCellStyle.BackColor = Drawing.Color.FromArgb(255, 192, 128)
                     End If
@@ -586,7 +586,7 @@ Public Class KeyinCommands
             frm.lblStatus.Text = "Legacy Levels: " & errors.ToString & " elements out of " & totalEntities.ToString & " elements checked" & vbCrLf & "Rule: " & ruleFilename
 
             ' Six slots, of which the rows use indices 0 to 4.
-            Dim t(5) As String
+            Dim rowValues(5) As String
 
             frm.qcyear = QCYear
             frm.SuspendLayout()
@@ -606,12 +606,12 @@ Public Class KeyinCommands
                     End If
 
                     testErrors += 1
-                    t(0) = itm.model
-                    t(1) = itm.objType.Replace("msdElementType", "")
-                    t(2) = itm.invalidlayer
-                    t(3) = cItem.entErrors.Keys.ElementAtOrDefault(i).High.ToString & cItem.entErrors.Keys.ElementAtOrDefault(i).Low.ToString
-                    t(4) = item.Key.ToString
-                    frm.DataGridView1.Rows.Add(t)
+                    rowValues(0) = itm.model
+                    rowValues(1) = itm.objType.Replace("msdElementType", "")
+                    rowValues(2) = itm.invalidlayer
+                    rowValues(3) = cItem.entErrors.Keys.ElementAtOrDefault(i).High.ToString & cItem.entErrors.Keys.ElementAtOrDefault(i).Low.ToString
+                    rowValues(4) = item.Key.ToString
+                    frm.DataGridView1.Rows.Add(rowValues)
 
                     i += 1
                     If testErrors > maxErrorToProcess Then
@@ -962,42 +962,42 @@ Public Class KeyinCommands
     ''' needs the same change there.
     ''' </summary>
     Private Shared Function BuildElementEnumerator(ByVal modReference As MicroStationDGN.ModelReference) As MicroStationDGN.ElementEnumerator
-        Dim o_strategy As MicroStationDGN.ElementScanCriteria = New MicroStationDGN.ElementScanCriteriaClass
-        o_strategy.Reset()
+        Dim criteria As MicroStationDGN.ElementScanCriteria = New MicroStationDGN.ElementScanCriteriaClass
+        criteria.Reset()
         ' ExcludeAllTypes runs before the IncludeType calls, so the filter starts from an empty
         ' type set and each call adds one type.
-        o_strategy.ExcludeAllTypes()
-        o_strategy.IncludeOnlyVisible()
-        o_strategy.IncludeType(2)
-        o_strategy.IncludeType(3)
-        o_strategy.IncludeType(4)
-        o_strategy.IncludeType(6)
-        o_strategy.IncludeType(7)
-        o_strategy.IncludeType(9)
-        o_strategy.IncludeType(11)
-        o_strategy.IncludeType(12)
-        o_strategy.IncludeType(13)
-        o_strategy.IncludeType(14)
-        o_strategy.IncludeType(15)
-        o_strategy.IncludeType(16)
-        o_strategy.IncludeType(17)
-        o_strategy.IncludeType(18)
-        o_strategy.IncludeType(19)
-        o_strategy.IncludeType(22)
-        o_strategy.IncludeType(23)
-        o_strategy.IncludeType(24)
-        o_strategy.IncludeType(25)
-        o_strategy.IncludeType(27)
-        o_strategy.IncludeType(33)
-        o_strategy.IncludeType(34)
-        o_strategy.IncludeType(35)
-        o_strategy.IncludeType(36)
-        o_strategy.IncludeType(37)
-        o_strategy.IncludeType(66)
-        o_strategy.IncludeType(87)
-        o_strategy.IncludeType(95)
-        o_strategy.IncludeType(105)
-        Return modReference.Scan(o_strategy)
+        criteria.ExcludeAllTypes()
+        criteria.IncludeOnlyVisible()
+        criteria.IncludeType(2)
+        criteria.IncludeType(3)
+        criteria.IncludeType(4)
+        criteria.IncludeType(6)
+        criteria.IncludeType(7)
+        criteria.IncludeType(9)
+        criteria.IncludeType(11)
+        criteria.IncludeType(12)
+        criteria.IncludeType(13)
+        criteria.IncludeType(14)
+        criteria.IncludeType(15)
+        criteria.IncludeType(16)
+        criteria.IncludeType(17)
+        criteria.IncludeType(18)
+        criteria.IncludeType(19)
+        criteria.IncludeType(22)
+        criteria.IncludeType(23)
+        criteria.IncludeType(24)
+        criteria.IncludeType(25)
+        criteria.IncludeType(27)
+        criteria.IncludeType(33)
+        criteria.IncludeType(34)
+        criteria.IncludeType(35)
+        criteria.IncludeType(36)
+        criteria.IncludeType(37)
+        criteria.IncludeType(66)
+        criteria.IncludeType(87)
+        criteria.IncludeType(95)
+        criteria.IncludeType(105)
+        Return modReference.Scan(criteria)
     End Function
 
     ''' <summary>
@@ -1693,43 +1693,43 @@ Public Class KeyinCommands
     ''' and their contents are not visited.
     ''' </summary>
     Private Shared Sub scanTranslationModel(ByVal modref As MicroStationDGN.ModelReference, ByVal basefilename As String, ByVal detailReport As Boolean, ByRef errorcount As Integer, ByRef entitycount As Integer, ByRef entErrorList As clsEntityErrorList, ByRef rule As String, ByRef interactive As Boolean, ByVal showStatus As Boolean, ByRef strlist As List(Of String))
-        Dim o_strategy As MicroStationDGN.ElementScanCriteria = New MicroStationDGN.ElementScanCriteriaClass
+        Dim criteria As MicroStationDGN.ElementScanCriteria = New MicroStationDGN.ElementScanCriteriaClass
         Try
             'Build a criteria to scan model for graphical elements
             'This criteria excludes many non-graphical element types
-            o_strategy.ExcludeAllTypes()
-            o_strategy.IncludeOnlyVisible()
-            o_strategy.IncludeType(2)
-            o_strategy.IncludeType(3)
-            o_strategy.IncludeType(4)
-            o_strategy.IncludeType(6)
-            o_strategy.IncludeType(7)
-            o_strategy.IncludeType(9)
-            o_strategy.IncludeType(11)
-            o_strategy.IncludeType(12)
-            o_strategy.IncludeType(13)
-            o_strategy.IncludeType(14)
-            o_strategy.IncludeType(15)
-            o_strategy.IncludeType(16)
-            o_strategy.IncludeType(17)
-            o_strategy.IncludeType(18)
-            o_strategy.IncludeType(19)
-            o_strategy.IncludeType(22)
-            o_strategy.IncludeType(23)
-            o_strategy.IncludeType(24)
-            o_strategy.IncludeType(25)
-            o_strategy.IncludeType(27)
-            o_strategy.IncludeType(33)
-            o_strategy.IncludeType(37)
-            o_strategy.IncludeType(34)
-            o_strategy.IncludeType(35)
-            o_strategy.IncludeType(36)
-            o_strategy.IncludeType(66)
-            o_strategy.IncludeType(87)
-            o_strategy.IncludeType(95)
-            o_strategy.IncludeType(105)
+            criteria.ExcludeAllTypes()
+            criteria.IncludeOnlyVisible()
+            criteria.IncludeType(2)
+            criteria.IncludeType(3)
+            criteria.IncludeType(4)
+            criteria.IncludeType(6)
+            criteria.IncludeType(7)
+            criteria.IncludeType(9)
+            criteria.IncludeType(11)
+            criteria.IncludeType(12)
+            criteria.IncludeType(13)
+            criteria.IncludeType(14)
+            criteria.IncludeType(15)
+            criteria.IncludeType(16)
+            criteria.IncludeType(17)
+            criteria.IncludeType(18)
+            criteria.IncludeType(19)
+            criteria.IncludeType(22)
+            criteria.IncludeType(23)
+            criteria.IncludeType(24)
+            criteria.IncludeType(25)
+            criteria.IncludeType(27)
+            criteria.IncludeType(33)
+            criteria.IncludeType(37)
+            criteria.IncludeType(34)
+            criteria.IncludeType(35)
+            criteria.IncludeType(36)
+            criteria.IncludeType(66)
+            criteria.IncludeType(87)
+            criteria.IncludeType(95)
+            criteria.IncludeType(105)
 
-            Dim myElements As Bentley.Interop.MicroStationDGN.ElementEnumerator = modref.Scan(o_strategy)
+            Dim myElements As Bentley.Interop.MicroStationDGN.ElementEnumerator = modref.Scan(criteria)
 
             Dim loadingForm As New frmLayerLoading
 
