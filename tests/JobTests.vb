@@ -1,6 +1,6 @@
 Imports System.Collections.Generic
 
-''' <summary>One test for each job of the plan, run through the host stand-in as MicroStation runs the add-in.</summary>
+''' <summary>One test for each key-in, the load, the close check and the public calls, run through the host stand-in as MicroStation runs the add-in.</summary>
 Public Class JobTests
     Inherits HostTest
 
