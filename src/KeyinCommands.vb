@@ -488,7 +488,7 @@ Public Class KeyinCommands
             frm.SuspendLayout()
             frm.DataGridView1.SuspendLayout()
             Dim cItem = New clsEntityErrorList
-            Dim testErrors As Integer = 0
+            Dim listedErrors As Integer = 0
             frm.txtModelDetected.Visible = False
             For Each item In entityErrors
                 entityErrors.TryGetValue(item.Key, cItem)
@@ -507,7 +507,7 @@ Public Class KeyinCommands
                     If itm.model.ToLower.EndsWith("-3d") Then
                         frm.txtModelDetected.Visible = True
                     End If
-                    testErrors += 1
+                    listedErrors += 1
                     rowValues(0) = itm.model
                     rowValues(1) = itm.objType.Replace("msdElementType", "")
                     rowValues(2) = itm.invalidlayer
@@ -526,14 +526,14 @@ Public Class KeyinCommands
                     End If
 
                     i += 1
-                    ' testErrors counts across all files, and it is checked after Rows.Add, so the
+                    ' listedErrors counts across all files, and it is checked after Rows.Add, so the
                     ' grid stops at maxErrorToProcess + 1 rows.
-                    If testErrors > maxErrorToProcess Then
+                    If listedErrors > maxErrorToProcess Then
                         tooManyEntities = True
                         Exit For
                     End If
                 Next itm
-                If testErrors > maxErrorToProcess Then
+                If listedErrors > maxErrorToProcess Then
                     If tooManyEntities = False Then
                         MsgBox("Current file contains " & entityErrors.Count & " errors" & vbLf _
                             & "For performance reasons QCInspector will process errors in batches of " & maxErrorToProcess)
@@ -594,7 +594,7 @@ Public Class KeyinCommands
             Dim cItem = New clsEntityErrorList
 
             Bentley.MicroStation.Application.MessageCenter.ShowInfoMessage("QC Building Error List", "QC Building Error List", False)
-            Dim testErrors As Integer = 0
+            Dim listedErrors As Integer = 0
             For Each item In entityErrors
                 entityErrors.TryGetValue(item.Key, cItem)
                 Dim i As Integer = 0
@@ -605,7 +605,7 @@ Public Class KeyinCommands
                             & "For performance reasons QCInspector will process errors in batches of " & maxErrorToProcess)
                     End If
 
-                    testErrors += 1
+                    listedErrors += 1
                     rowValues(0) = itm.model
                     rowValues(1) = itm.objType.Replace("msdElementType", "")
                     rowValues(2) = itm.invalidlayer
@@ -614,12 +614,12 @@ Public Class KeyinCommands
                     frm.DataGridView1.Rows.Add(rowValues)
 
                     i += 1
-                    If testErrors > maxErrorToProcess Then
+                    If listedErrors > maxErrorToProcess Then
                         tooManyEntities = True
                         Exit For
                     End If
                 Next itm
-                If testErrors > maxErrorToProcess Then
+                If listedErrors > maxErrorToProcess Then
                     If tooManyEntities = False Then
                         MsgBox("Current file contains " & entityErrors.Count & " errors" & vbLf _
                             & "For performance reasons QCInspector will process errors in batches of " & maxErrorToProcess)
@@ -844,7 +844,7 @@ Public Class KeyinCommands
         ElseIf ruleFound = True AndAlso fullScan = True Then
 
             Dim exceptionList As New List(Of ruleExceptions)
-            Dim tempExceptionList As New Dictionary(Of String, exceptionEntry)
+            Dim fileExceptions As New Dictionary(Of String, exceptionEntry)
             Try
                 ' Exceptions are read fresh for every file, from that file's own eng_data folder.
                 loadExceptions(rule, filename, exceptionList)
@@ -862,7 +862,7 @@ Public Class KeyinCommands
                         ' Attached models are skipped, and no further model is scanned once a
                         ' cancel has been requested.
                         If modref.IsAttachment = False Then
-                            scanModel(modref, validModelLayers, invalidModelLayers, lvlList, validModelLevelNames, validModelLevelNumbers, criticalLayers, criticalLayerNumbers, fileMask, detailReport, errorCount, entitycount, invalidLayerEncountered, entityErrorList, modref.Name, rule, exceptionList, tempExceptionList, interactive, showStatus, strlist)
+                            scanModel(modref, validModelLayers, invalidModelLayers, lvlList, validModelLevelNames, validModelLevelNumbers, criticalLayers, criticalLayerNumbers, fileMask, detailReport, errorCount, entitycount, invalidLayerEncountered, entityErrorList, modref.Name, rule, exceptionList, fileExceptions, interactive, showStatus, strlist)
                         End If
                     End If
                 Next
@@ -886,7 +886,7 @@ Public Class KeyinCommands
             fileStats.lastSavedBy = lastSavedBy
             fileStats.lastModifiedDate = lastmodDate & "  File version: " & majorVersion.ToString & "." & minorVersion.ToString
             fileStats.ruleFilename = rule
-            fileStats.fileExceptions = tempExceptionList
+            fileStats.fileExceptions = fileExceptions
             fileStats.fileHash = filesHash
             fileStats.isFileInCorrectFolderDetail = inCorrectFolder
             If errorCount > 0 And errorCount <> entitycount Then
@@ -1616,7 +1616,7 @@ Public Class KeyinCommands
 
         If rule <> String.Empty Then
             Dim exceptionList As New List(Of ruleExceptions)
-            Dim tempExceptionList As New Dictionary(Of String, exceptionEntry)
+            Dim fileExceptions As New Dictionary(Of String, exceptionEntry)
             Try
                 errorCount = 0
                 entitycount = 0
@@ -1646,7 +1646,7 @@ Public Class KeyinCommands
             fileStats.lastModifiedDate = lastmodDate
             fileStats.ruleFilename = rule
             ' This dictionary is always empty, so legacy results list no exceptions.
-            fileStats.fileExceptions = tempExceptionList
+            fileStats.fileExceptions = fileExceptions
 
             ' Same rounding as ScanFile: any error keeps the result at 99 or below, and zero
             ' errors give 100.
